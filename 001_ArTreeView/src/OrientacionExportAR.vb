@@ -1,0 +1,13 @@
+''' <summary>
+''' Representa los diferentes modos de orientaci√≥n que puede adoptar la exportaci√≥n
+''' en AR. Esta enumeraci√≥n determina la relaci√≥n espacial entre el modelo 3D y el
+''' marcador de anclaje, por ejemplo si el objeto se situar√° apoyado sobre el suelo o
+''' adherido a una superficie vertical (pared).
+''' </summary>
+Public Enum OrientacionExportAR
+    ''' <summary>
+    ''' Suelo is 0, so an unset orientation means resting on the floor.
+    ''' </summary>
+    Suelo = 0
+    Pared = 1
+End Enum
