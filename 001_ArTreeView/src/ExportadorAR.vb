@@ -1150,7 +1150,7 @@ Public Class ExportadorAR
             ' is always exported as a static exploded model, never as an animation.
             Dim modoExportacion As ModoGlbExportAR = If(String.IsNullOrWhiteSpace(vistaExplosionada),
                                                         ModoGlbExportAR.Montado,
-                                                        ModoGlbExportAR.VistaExplosionada)
+                                                        ModoGlbExportAR.Explosionado)
             Dim detallePrivorix As String = String.Empty
 
             If ExportarConPrivorix(documento, rutaSalida, modoExportacion, vistaExplosionada, detallePrivorix) Then
@@ -1459,7 +1459,7 @@ Public Class ExportadorAR
     End Function
 
     Private Sub EscribirHtml(ruta As String, contexto As ContextoModeloAR)
-        Dim placement As String = If(_opciones.Orientacion = OrientacionAR.PiedeSuelo, "floor", "wall")
+        Dim placement As String = If(_opciones.Orientacion = OrientacionExportAR.Suelo, "floor", "wall")
         Dim titulo As String = contexto.NombreModelo
         ' The viewer loads the GLB by relative name, so the HTML and the GLB must be published in
         ' the same folder under the same hash.
@@ -1622,7 +1622,7 @@ Public Class ExportadorAR
     End Function
 
     Private Sub EscribirMeta(ruta As String, contexto As ContextoModeloAR, pdfRelativo As String, qrRelativo As String, metaWeb As JObject)
-        Dim orientacion As String = If(_opciones.Orientacion = OrientacionAR.PiedeSuelo, "floor", "wall")
+        Dim orientacion As String = If(_opciones.Orientacion = OrientacionExportAR.Suelo, "floor", "wall")
         ' The published object is cloned, so the same source can be merged up to three times per
         ' run without carrying changes from one call to the next.
         Dim meta As JObject = If(metaWeb Is Nothing, New JObject(), DirectCast(metaWeb.DeepClone(), JObject))

@@ -227,21 +227,21 @@ Partial Public Class F_ExportAR
     Private Function MensajeTokenNoUtilizable(estado As EstadoTokenCuentaAR) As String
         Select Case estado
             Case EstadoTokenCuentaAR.Caducado
-                Return T("El token de cuenta AR ha caducado. Abra Token AR… para reemplazarlo o eliminarlo antes de exportar.",
+                Return Localize("El token de cuenta AR ha caducado. Abra Token AR… para reemplazarlo o eliminarlo antes de exportar.",
                          "The AR account token has expired. Open AR token… to replace or remove it before exporting.",
                          "Der AR-Kontotoken ist abgelaufen. Öffnen Sie AR-Token…, um ihn vor dem Export zu ersetzen oder zu entfernen.",
                          "Le jeton de compte AR a expiré. Ouvrez Jeton AR… pour le remplacer ou le supprimer avant l’exportation.",
                          "Il token dell’account AR è scaduto. Aprire Token AR… per sostituirlo o rimuoverlo prima dell’esportazione.",
                          "O token da conta AR expirou. Abra Token AR… para o substituir ou remover antes de exportar.")
             Case EstadoTokenCuentaAR.ErrorLectura
-                Return T("No se pudo leer el token de cuenta AR guardado. Revise el archivo o elimínelo desde Token AR….",
+                Return Localize("No se pudo leer el token de cuenta AR guardado. Revise el archivo o elimínelo desde Token AR….",
                          "The saved AR account token could not be read. Check the file or remove it from AR token….",
                          "Der gespeicherte AR-Kontotoken konnte nicht gelesen werden. Prüfen Sie die Datei oder entfernen Sie ihn über AR-Token….",
                          "Impossible de lire le jeton de compte AR enregistré. Vérifiez le fichier ou supprimez-le depuis Jeton AR….",
                          "Non è stato possibile leggere il token dell’account AR salvato. Controllare il file o rimuoverlo da Token AR….",
                          "Não foi possível ler o token guardado da conta AR. Verifique o ficheiro ou remova-o em Token AR….")
             Case Else
-                Return T("El token de cuenta AR guardado no es válido. Reemplácelo o elimínelo desde Token AR… antes de exportar.",
+                Return Localize("El token de cuenta AR guardado no es válido. Reemplácelo o elimínelo desde Token AR… antes de exportar.",
                          "The saved AR account token is invalid. Replace or remove it from AR token… before exporting.",
                          "Der gespeicherte AR-Kontotoken ist ungültig. Ersetzen oder entfernen Sie ihn vor dem Export über AR-Token….",
                          "Le jeton de compte AR enregistré n’est pas valide. Remplacez-le ou supprimez-le depuis Jeton AR… avant l’exportation.",
@@ -276,7 +276,7 @@ Partial Public Class F_ExportAR
                 ' The token's client id is shown trimmed, lowercased and prefixed with "ar-", the
                 ' same way as the licence id.
                 Dim idToken As String = token.IdCliente.Trim().ToLowerInvariant()
-                texto = T("Cuenta: ar-" & idToken & " (token)",
+                texto = Localize("Cuenta: ar-" & idToken & " (token)",
                           "Account: ar-" & idToken & " (token)",
                           "Konto: ar-" & idToken & " (Token)",
                           "Compte : ar-" & idToken & " (jeton)",
@@ -285,13 +285,13 @@ Partial Public Class F_ExportAR
                 tooltip = texto
                 If token.CaducaUtc.HasValue Then
                     tooltip &= Environment.NewLine &
-                               T("Caduca: ", "Expires: ", "Läuft ab: ", "Expire le : ", "Scade: ", "Expira: ") &
+                               Localize("Caduca: ", "Expires: ", "Läuft ab: ", "Expire le : ", "Scade: ", "Expira: ") &
                                token.CaducaUtc.Value.ToLocalTime().ToString("yyyy-MM-dd")
                 End If
                 lblCuentaAr.BackColor = Color.FromArgb(255, 244, 204)
                 lblCuentaAr.ForeColor = Color.FromArgb(92, 66, 0)
             Case EstadoTokenCuentaAR.Caducado
-                texto = T("Token AR caducado",
+                texto = Localize("Token AR caducado",
                           "AR token expired",
                           "AR-Token abgelaufen",
                           "Jeton AR expiré",
@@ -301,7 +301,7 @@ Partial Public Class F_ExportAR
                 lblCuentaAr.BackColor = Color.FromArgb(255, 226, 226)
                 lblCuentaAr.ForeColor = Color.FromArgb(139, 28, 28)
             Case EstadoTokenCuentaAR.Invalido, EstadoTokenCuentaAR.ErrorLectura
-                texto = T("Token AR no válido",
+                texto = Localize("Token AR no válido",
                           "Invalid AR token",
                           "Ungültiger AR-Token",
                           "Jeton AR non valide",
@@ -316,7 +316,7 @@ Partial Public Class F_ExportAR
                 Dim idLicenciaDestino As String = If(idLicenciaLeido, ResolverIdClienteLicencia())
                 If EsIdCuentaSeguro(idLicenciaDestino) Then
                     idLicenciaDestino = idLicenciaDestino.Trim().ToLowerInvariant()
-                    texto = T("Cuenta: ar-" & idLicenciaDestino & " (licencia)",
+                    texto = Localize("Cuenta: ar-" & idLicenciaDestino & " (licencia)",
                               "Account: ar-" & idLicenciaDestino & " (licence)",
                               "Konto: ar-" & idLicenciaDestino & " (Lizenz)",
                               "Compte : ar-" & idLicenciaDestino & " (licence)",
@@ -326,7 +326,7 @@ Partial Public Class F_ExportAR
                     lblCuentaAr.BackColor = Color.FromArgb(232, 241, 250)
                     lblCuentaAr.ForeColor = Color.FromArgb(28, 75, 115)
                 Else
-                    texto = T("Cuenta: no disponible",
+                    texto = Localize("Cuenta: no disponible",
                               "Account: unavailable",
                               "Konto: nicht verfügbar",
                               "Compte : indisponible",
@@ -341,7 +341,7 @@ Partial Public Class F_ExportAR
         lblCuentaAr.Text = texto
         ' Every state gets the same hint, because clicking the label opens the token dialog too.
         tt.SetToolTip(lblCuentaAr, tooltip & Environment.NewLine &
-                                   T("Haga clic para gestionar el token de cuenta AR.",
+                                   Localize("Haga clic para gestionar el token de cuenta AR.",
                                      "Click to manage the AR account token.",
                                      "Klicken Sie, um den AR-Kontotoken zu verwalten.",
                                      "Cliquez pour gérer le jeton de compte AR.",
@@ -353,35 +353,35 @@ Partial Public Class F_ExportAR
         Select Case token.Estado
             Case EstadoTokenCuentaAR.Valido
                 Dim idToken As String = token.IdCliente.Trim().ToLowerInvariant()
-                Return T("Cuenta actual del token: ar-" & idToken,
+                Return Localize("Cuenta actual del token: ar-" & idToken,
                          "Current token account: ar-" & idToken,
                          "Aktuelles Token-Konto: ar-" & idToken,
                          "Compte actuel du jeton : ar-" & idToken,
                          "Account corrente del token: ar-" & idToken,
                          "Conta atual do token: ar-" & idToken)
             Case EstadoTokenCuentaAR.Caducado
-                Return T("Token actual: caducado",
+                Return Localize("Token actual: caducado",
                          "Current token: expired",
                          "Aktueller Token: abgelaufen",
                          "Jeton actuel : expiré",
                          "Token corrente: scaduto",
                          "Token atual: expirado")
             Case EstadoTokenCuentaAR.Invalido
-                Return T("Token actual: no válido",
+                Return Localize("Token actual: no válido",
                          "Current token: invalid",
                          "Aktueller Token: ungültig",
                          "Jeton actuel : non valide",
                          "Token corrente: non valido",
                          "Token atual: não válido")
             Case EstadoTokenCuentaAR.ErrorLectura
-                Return T("Token actual: no se puede leer",
+                Return Localize("Token actual: no se puede leer",
                          "Current token: unreadable",
                          "Aktueller Token: nicht lesbar",
                          "Jeton actuel : illisible",
                          "Token corrente: illeggibile",
                          "Token atual: ilegível")
             Case Else
-                Return T("Cuenta actual del token: ninguna",
+                Return Localize("Cuenta actual del token: ninguna",
                          "Current token account: none",
                          "Aktuelles Token-Konto: keines",
                          "Compte actuel du jeton : aucun",
@@ -406,7 +406,7 @@ Partial Public Class F_ExportAR
         ' The dialog is built in code and disposed by Using. tokenNuevo is set only by Save, so
         ' Cancel, Escape or closing the window leaves the token untouched.
         Using dialogo As New Form()
-            dialogo.Text = T("Token de cuenta AR", "AR account token", "AR-Kontotoken", "Jeton de compte AR", "Token dell'account AR", "Token da conta AR")
+            dialogo.Text = Localize("Token de cuenta AR", "AR account token", "AR-Kontotoken", "Jeton de compte AR", "Token dell'account AR", "Token da conta AR")
             dialogo.FormBorderStyle = FormBorderStyle.FixedDialog
             dialogo.StartPosition = FormStartPosition.CenterParent
             dialogo.MinimizeBox = False
@@ -418,7 +418,7 @@ Partial Public Class F_ExportAR
             Dim lblIntro As New Label With {
                 .Location = New Point(14, 12),
                 .Size = New Size(532, 42),
-                .Text = T("Pegue el token obtenido en el panel web, página Usuarios, para subir a la cuenta AR de su empresa.",
+                .Text = Localize("Pegue el token obtenido en el panel web, página Usuarios, para subir a la cuenta AR de su empresa.",
                           "Paste the token obtained from the web panel, Users page, to upload to your company's AR account.",
                           "Fügen Sie den Token aus dem Webpanel, Seite Benutzer, ein, um in das AR-Konto Ihres Unternehmens hochzuladen.",
                           "Collez le jeton obtenu dans le panneau Web, page Utilisateurs, pour téléverser vers le compte AR de votre entreprise.",
@@ -444,13 +444,13 @@ Partial Public Class F_ExportAR
             Dim chkMostrar As New CheckBox With {
                 .AutoSize = True,
                 .Location = New Point(14, 112),
-                .Text = T("Mostrar token", "Show token", "Token anzeigen", "Afficher le jeton", "Mostra token", "Mostrar token")
+                .Text = Localize("Mostrar token", "Show token", "Token anzeigen", "Afficher le jeton", "Mostra token", "Mostrar token")
             }
 
             Dim lblAyuda As New Label With {
                 .Location = New Point(14, 140),
                 .Size = New Size(532, 38),
-                .Text = T("Pegue un token nuevo. Deje el campo vacío para eliminar el token y volver a usar la licencia local.",
+                .Text = Localize("Pegue un token nuevo. Deje el campo vacío para eliminar el token y volver a usar la licencia local.",
                           "Paste a new token. Leave the field empty to remove the token and use the local licence again.",
                           "Fügen Sie einen neuen Token ein. Lassen Sie das Feld leer, um den Token zu entfernen und wieder die lokale Lizenz zu verwenden.",
                           "Collez un nouveau jeton. Laissez le champ vide pour supprimer le jeton et réutiliser la licence locale.",
@@ -461,13 +461,13 @@ Partial Public Class F_ExportAR
             Dim btnGuardar As New Button With {
                 .Location = New Point(350, 190),
                 .Size = New Size(94, 30),
-                .Text = T("Guardar", "Save", "Speichern", "Enregistrer", "Salva", "Guardar")
+                .Text = Localize("Guardar", "Save", "Speichern", "Enregistrer", "Salva", "Guardar")
             }
 
             Dim btnCancelar As New Button With {
                 .Location = New Point(452, 190),
                 .Size = New Size(94, 30),
-                .Text = T("Cancelar", "Cancel", "Abbrechen", "Annuler", "Annulla", "Cancelar"),
+                .Text = Localize("Cancelar", "Cancel", "Abbrechen", "Annuler", "Annulla", "Cancelar"),
                 .DialogResult = DialogResult.Cancel
             }
 
@@ -499,7 +499,7 @@ Partial Public Class F_ExportAR
             If TokenCuentaAR.Eliminar(detalle) Then
                 ActualizarCuentaDestino()
                 MessageBox.Show(Me,
-                                T("Token eliminado. Las próximas exportaciones usarán la licencia local.",
+                                Localize("Token eliminado. Las próximas exportaciones usarán la licencia local.",
                                   "Token removed. Future exports will use the local licence.",
                                   "Token entfernt. Zukünftige Exporte verwenden die lokale Lizenz.",
                                   "Jeton supprimé. Les prochaines exportations utiliseront la licence locale.",
@@ -508,7 +508,7 @@ Partial Public Class F_ExportAR
                                 Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
             Else
                 MessageBox.Show(Me,
-                                T("No se pudo eliminar el token: ",
+                                Localize("No se pudo eliminar el token: ",
                                   "The token could not be removed: ",
                                   "Der Token konnte nicht entfernt werden: ",
                                   "Impossible de supprimer le jeton : ",
@@ -522,7 +522,7 @@ Partial Public Class F_ExportAR
                 Dim idTokenGuardado As String = LicenciaDeTokenAR().Trim().ToLowerInvariant()
                 ActualizarCuentaDestino()
                 MessageBox.Show(Me,
-                                T("Token guardado. Se subirá a ar-" & idTokenGuardado,
+                                Localize("Token guardado. Se subirá a ar-" & idTokenGuardado,
                                   "Token saved. Uploads will go to ar-" & idTokenGuardado,
                                   "Token gespeichert. Uploads erfolgen in ar-" & idTokenGuardado,
                                   "Jeton enregistré. Les téléversements iront vers ar-" & idTokenGuardado,
@@ -531,7 +531,7 @@ Partial Public Class F_ExportAR
                                 Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
             Else
                 MessageBox.Show(Me,
-                                T("No se pudo guardar el token: ",
+                                Localize("No se pudo guardar el token: ",
                                   "The token could not be saved: ",
                                   "Der Token konnte nicht gespeichert werden: ",
                                   "Impossible d’enregistrer le jeton : ",
@@ -598,8 +598,8 @@ Partial Public Class F_ExportAR
     ''' </summary>
     Private Sub MostrarResultado(resultado As ResultadoExportAR)
         If resultado Is Nothing Then
-            lblEstado.Text = T("Sin resultado", "No result", "Kein Ergebnis", "Aucun résultat", "Nessun risultato", "Sem resultado")
-            AgregarConsola(T("El motor no devolvió ningún resultado.",
+            lblEstado.Text = Localize("Sin resultado", "No result", "Kein Ergebnis", "Aucun résultat", "Nessun risultato", "Sem resultado")
+            AgregarConsola(Localize("El motor no devolvió ningún resultado.",
                              "The engine returned no result.",
                              "Die Engine hat kein Ergebnis zurückgegeben.",
                              "Le moteur n’a renvoyé aucun résultat.",
@@ -611,7 +611,7 @@ Partial Public Class F_ExportAR
         If resultado.Errores IsNot Nothing Then
             For Each errorMotor As String In resultado.Errores
                 If Not String.IsNullOrWhiteSpace(errorMotor) Then
-                    AgregarConsola(T("Error: ",
+                    AgregarConsola(Localize("Error: ",
                                      "Error: ",
                                      "Fehler: ",
                                      "Erreur : ",
@@ -622,14 +622,14 @@ Partial Public Class F_ExportAR
         End If
 
         If Not resultado.Ok Then
-            lblEstado.Text = T("Exportación no completada",
+            lblEstado.Text = Localize("Exportación no completada",
                                "Export not completed",
                                "Export nicht abgeschlossen",
                                "Exportation non terminée",
                                "Esportazione non completata",
                                "Exportação não concluída")
             Dim mensajeError As String = If(String.IsNullOrWhiteSpace(resultado.Mensaje),
-                                            T("Revise la consola para ver los detalles.",
+                                            Localize("Revise la consola para ver los detalles.",
                                               "Check the log for details.",
                                               "Details finden Sie im Protokoll.",
                                               "Consultez le journal pour plus de détails.",
@@ -642,8 +642,8 @@ Partial Public Class F_ExportAR
 
         ' The bar is forced to full on success, whatever the last progress report was.
         barraProgreso.Value = barraProgreso.Maximum
-        lblEstado.Text = T("Completado", "Completed", "Abgeschlossen", "Terminé", "Completato", "Concluído")
-        AgregarConsola(T("Exportación completada correctamente.",
+        lblEstado.Text = Localize("Completado", "Completed", "Abgeschlossen", "Terminé", "Completato", "Concluído")
+        AgregarConsola(Localize("Exportación completada correctamente.",
                          "Export completed successfully.",
                          "Export erfolgreich abgeschlossen.",
                          "Exportation terminée avec succès.",
@@ -689,7 +689,7 @@ Partial Public Class F_ExportAR
                 End Using
             End Using
         Catch ex As Exception
-            AgregarConsola(T("No se pudo mostrar el QR: ",
+            AgregarConsola(Localize("No se pudo mostrar el QR: ",
                              "The QR could not be displayed: ",
                              "Der QR-Code konnte nicht angezeigt werden: ",
                              "Impossible d’afficher le QR : ",
@@ -781,14 +781,14 @@ Partial Public Class F_ExportAR
         End If
         Try
             Clipboard.SetText(_urlResultado)
-            AgregarConsola(T("Enlace copiado al portapapeles.",
+            AgregarConsola(Localize("Enlace copiado al portapapeles.",
                              "Link copied to the clipboard.",
                              "Link in die Zwischenablage kopiert.",
                              "Lien copié dans le presse-papiers.",
                              "Collegamento copiato negli appunti.",
                              "Link copiado para a área de transferência."))
         Catch ex As Exception
-            MessageBox.Show(Me, T("No se pudo copiar el enlace al portapapeles.",
+            MessageBox.Show(Me, Localize("No se pudo copiar el enlace al portapapeles.",
                                   "The link could not be copied to the clipboard.",
                                   "Der Link konnte nicht in die Zwischenablage kopiert werden.",
                                   "Impossible de copier le lien dans le presse-papiers.",

@@ -86,7 +86,7 @@ Partial Public Class F_ExportAR
         Dim tokenCuenta As ResultadoTokenCuentaAR = TokenCuentaAR.LeerGuardado()
         ' Export continues only with no token or a valid one. Any other token state stops here and
         ' shows why.
-        If tokenCuenta.Estado <> EstadoTokenCuentaAR.Sin_Token AndAlso tokenCuenta.Estado <> EstadoTokenCuentaAR.Valido Then
+        If tokenCuenta.Estado <> EstadoTokenCuentaAR.Ausente AndAlso tokenCuenta.Estado <> EstadoTokenCuentaAR.Valido Then
             ActualizarCuentaDestino(tokenCuenta, Nothing)
             MessageBox.Show(Me,
                             MensajeTokenNoUtilizable(tokenCuenta.Estado),

@@ -27,7 +27,7 @@ Public Class F_RUTAS
 
         Try
             Try
-                CARGAR_IDIOMA_TRADUCCION(Me, global_archivo_resources_idioma_AR_F_RUTAS, LCase(IDIOMA_INSTALACION))
+                MessageLibrary.Traducir.ApplyTranslations(Me, global_archivo_resources_idioma_AR_F_RUTAS, LCase(IDIOMA_INSTALACION))
             Catch ex As Exception
 
             End Try

@@ -176,7 +176,7 @@ Namespace My
         
         <Global.System.Configuration.UserScopedSettingAttribute(),  _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
-         Global.System.Configuration.DefaultSettingValueAttribute("https://api.vendor.example")>  _
+         Global.System.Configuration.DefaultSettingValueAttribute("https://api.dalrelio.example")>  _
         Public Property ExportAR_ApiBase() As String
             Get
                 Return CType(Me("ExportAR_ApiBase"),String)
@@ -188,7 +188,7 @@ Namespace My
         
         <Global.System.Configuration.UserScopedSettingAttribute(),  _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
-         Global.System.Configuration.DefaultSettingValueAttribute("https://ar.vendor.example/arfilesr2/ar-")>  _
+         Global.System.Configuration.DefaultSettingValueAttribute("https://ar.dalrelio.example/arfilesr2/ar-")>  _
         Public Property ExportAR_PublicBase() As String
             Get
                 Return CType(Me("ExportAR_PublicBase"),String)
@@ -198,4 +198,20 @@ Namespace My
             End Set
         End Property
     End Class
+End Namespace
+
+Namespace My
+
+    <Global.Microsoft.VisualBasic.HideModuleNameAttribute(),  _
+     Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+     Global.System.Runtime.CompilerServices.CompilerGeneratedAttribute()>  _
+    Friend Module MySettingsProperty
+
+        <Global.System.ComponentModel.Design.HelpKeywordAttribute("My.Settings")>  _
+        Friend ReadOnly Property Settings() As Global.ArTreeView.My.MySettings
+            Get
+                Return Global.ArTreeView.My.MySettings.Default
+            End Get
+        End Property
+    End Module
 End Namespace
