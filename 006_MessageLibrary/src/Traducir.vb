@@ -84,7 +84,8 @@ Public Module Traducir
 
     ' Obtener la traducción de un mensaje en el idioma actual
     Public Function TranslateMessage(constantName As String) As String
-        Dim key As String = constantName & "_" & languageCode
+        ' LoadTranslations stores each entry under its name without the language suffix.
+        Dim key As String = constantName
 
         If translations.ContainsKey(key) Then
             Return translations(key)
@@ -174,8 +175,9 @@ Public Module Traducir
         Dim fields As FieldInfo() = messageType.GetFields(BindingFlags.Static Or BindingFlags.Public Or BindingFlags.FlattenHierarchy)
 
         For Each field In fields
-            If field.IsLiteral AndAlso Not field.IsInitOnly Then
-                Dim constantName As String = field.Name & "_" & languageCode
+            ' The messages are public String variables, not constants.
+            If Not field.IsInitOnly AndAlso field.FieldType Is GetType(String) Then
+                Dim constantName As String = field.Name
 
                 ' Verificar si existe una traducción para el valor actual de la constante
                 If translations.ContainsKey(constantName) Then
