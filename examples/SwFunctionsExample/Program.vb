@@ -1,0 +1,35 @@
+' Example for SwFunctions: starts the CAD host (the stand-in in stubs/SolidWorks), opens the
+' model file given on the command line and prints its type, configurations and properties.
+Imports SolidWorks.Interop.sldworks
+Imports SwFunctions
+
+Module Program
+    Function Main(args As String()) As Integer
+        If args.Length = 0 Then
+            Console.WriteLine("Uso: SwFunctionsExample.exe <archivo .sldprt/.sldasm/.slddrw>")
+            Return 1
+        End If
+        swApp = StartSolidWorks()
+        Dim swFile = OpenSolidWorksFile(swApp, args(0))
+        If swFile Is Nothing Then Return 2
+        Dim model As ModelDoc2 = swFile.Model
+        Console.WriteLine($"Archivo: {swFile.FullName} ({swFile.DocumentType}, título {swFile.DocumentTitle})")
+        Console.WriteLine($"Documento abierto: {Comprobar_doc_abierto(model)}, pieza: {es_pieza(model)}, plano: {es_plano(model)}")
+        Dim activa As String = nombre_conf_activa(model)
+        Console.WriteLine($"Configuración activa: {activa}")
+        For Each conf In GetConfigurations(model)
+            Console.WriteLine($"  {conf.Key}: derivada {conf.Value.Item2}, plano {OBTENER_DRAWING_NAME(model, conf.Value.Item1)}")
+        Next
+        Console.WriteLine($"Material: {obtener_material(model, activa)}")
+        Dim props = New SolidWorksModelManager().GetModelProperties(model)
+        For Each p In props.GeneralProperties
+            Console.WriteLine($"  Archivo {p.Key} = {p.Value}")
+        Next
+        For Each c In props.Configurations.Values
+            For Each p In c.Properties
+                Console.WriteLine($"  {c.Name} {p.Key} = {p.Value} (leída: {LeerPropiedadConfiguracion(model, c.Name, p.Key)})")
+            Next
+        Next
+        Return 0
+    End Function
+End Module
