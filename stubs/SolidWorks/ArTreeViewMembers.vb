@@ -1,0 +1,463 @@
+' Stand-in for the CAD host (SolidWorks): the members 001_ArTreeView calls (F_ExportAR and its
+' export engine), over the JSON model of ModelFile.vb (format at the top of SldWorks.vb):
+' components and their tree, exploded view names, the active view, user preferences, and SaveAs,
+' which writes a real file of the asked kind: a PNG preview of the model's triangles, a PDF of a
+' drawing's sheets and views, or a JSON copy of the document.
+Imports System.Drawing
+Imports System.IO
+Imports System.Text
+Imports SolidWorks.Interop.swconst
+Imports SolidWorks.StandIn
+
+Namespace SolidWorks.Interop.sldworks
+
+    Partial Public Interface SldWorks
+        Function RevisionNumber() As String
+        Function GetUserPreferenceIntegerValue(UserPreferenceValue As Integer) As Integer
+        Function SetUserPreferenceIntegerValue(UserPreferenceValue As Integer, Value As Integer) As Boolean
+        Function GetExportFileData(FileType As Integer) As Object
+    End Interface
+
+    Partial Public Interface ModelDoc2
+        Property Visible As Boolean
+        ReadOnly Property ActiveView As Object
+        Sub GraphicsRedraw2()
+        Function SaveAs3(NewName As String, SaveAsVersion As Integer, Options As Integer) As Integer
+        Function ShowConfiguration2(Name As String) As Boolean
+    End Interface
+
+    Partial Public Interface AssemblyDoc
+        Function GetExplodedViewNames2(Configuration As String) As Object
+        Function ResolveAllLightWeightComponents(WarnUser As Boolean) As Integer
+    End Interface
+
+    Partial Public Interface ModelDocExtension
+        Function SaveAs(Name As String, Version As Integer, Options As Integer, ExportData As Object, ByRef Errors As Integer, ByRef Warnings As Integer) As Boolean
+        Function IsExploded(ByRef ExplodedViewName As String) As Boolean
+    End Interface
+
+    Partial Public Interface Configuration
+        Function GetRootComponent3(Resolve As Boolean) As Object
+    End Interface
+
+    Partial Public Interface CustomPropertyManager
+        Function GetNames() As Object
+        Function Get4(FieldName As String, UseCached As Boolean, ByRef ValOut As String, ByRef ResolvedValOut As String) As Boolean
+    End Interface
+
+    Partial Public Interface Component2
+        Property Name2 As String
+        Function GetPathName() As String
+        Property ReferencedConfiguration As String
+        Function GetModelDoc2() As Object
+        Function GetChildren() As Object
+        Function IsSuppressed() As Boolean
+    End Interface
+
+    Partial Public Interface ModelView
+        Property Orientation3 As MathTransform
+        Property Translation3 As MathVector
+        Property Scale2 As Double
+    End Interface
+
+    Partial Public Interface MathTransform
+        ReadOnly Property ArrayData As Object
+    End Interface
+
+    Partial Public Interface MathVector
+        ReadOnly Property ArrayData As Object
+    End Interface
+
+    Partial Public Interface ExportPdfData
+        Property ExportAs3D As Boolean
+    End Interface
+
+    Partial Public Class SldWorksClass
+        Private ReadOnly integerPreferences As New Dictionary(Of Integer, Integer)
+
+        ''' <summary>The host version the stand-in plays: 31 (2023).</summary>
+        Public Function RevisionNumber() As String Implements SldWorks.RevisionNumber
+            Return "31.0.0"
+        End Function
+
+        Public Function GetUserPreferenceIntegerValue(UserPreferenceValue As Integer) As Integer Implements SldWorks.GetUserPreferenceIntegerValue
+            Dim value As Integer
+            integerPreferences.TryGetValue(UserPreferenceValue, value)
+            Return value
+        End Function
+
+        Public Function SetUserPreferenceIntegerValue(UserPreferenceValue As Integer, Value As Integer) As Boolean Implements SldWorks.SetUserPreferenceIntegerValue
+            integerPreferences(UserPreferenceValue) = Value
+            Return True
+        End Function
+
+        ''' <summary>PDF export settings for swExportPdfData; Nothing for any other kind.</summary>
+        Public Function GetExportFileData(FileType As Integer) As Object Implements SldWorks.GetExportFileData
+            Return If(FileType = swExportDataFileType_e.swExportPdfData, New PdfExportData(), Nothing)
+        End Function
+    End Class
+
+    Partial Public Class ModelDocument
+        Private view As DocumentView
+        ''' <summary>Name of the exploded view shown ("" when the model is shown collapsed).</summary>
+        Public Property ShownExplodedView As String = ""
+
+        Public Property Visible As Boolean = True Implements ModelDoc2.Visible
+
+        Public ReadOnly Property ActiveView As Object Implements ModelDoc2.ActiveView
+            Get
+                If view Is Nothing Then view = New DocumentView()
+                Return view
+            End Get
+        End Property
+
+        Public Sub GraphicsRedraw2() Implements ModelDoc2.GraphicsRedraw2
+        End Sub
+
+        Private Function ShowConfigurationByName(Name As String) As Boolean Implements ModelDoc2.ShowConfiguration2
+            Return ShowConfiguration2(Name)
+        End Function
+
+        ''' <summary>0 when the file was written, 1 otherwise.</summary>
+        Public Function SaveAs3(NewName As String, SaveAsVersion As Integer, Options As Integer) As Integer Implements ModelDoc2.SaveAs3
+            Return If(WriteAs(NewName, Options), 0, 1)
+        End Function
+
+        Public Function GetExplodedViewNames2(Configuration As String) As Object Implements AssemblyDoc.GetExplodedViewNames2
+            Return Data.ExplodedViews.Where(Function(v) String.IsNullOrEmpty(v.Configuration) OrElse
+                                                     String.Equals(v.Configuration, Configuration, StringComparison.OrdinalIgnoreCase)).
+                                      Select(Function(v) v.Name).ToArray()
+        End Function
+
+        ''' <summary>The stand-in loads every component in full: nothing is lightweight.</summary>
+        Public Function ResolveAllLightWeightComponents(WarnUser As Boolean) As Integer Implements AssemblyDoc.ResolveAllLightWeightComponents
+            Return 0
+        End Function
+
+        ''' <summary>Writes the document as the extension asks: .png/.jpg/.bmp a preview of the
+        ''' model, .pdf a drawing's sheets, the document's own extension a JSON copy. Without the
+        ''' Copy option a copy becomes the document's path.</summary>
+        Public Function WriteAs(name As String, options As Integer) As Boolean
+            Try
+                Select Case Path.GetExtension(name).ToLowerInvariant()
+                    Case ".png", ".jpg", ".bmp"
+                        Using image = RenderPreview(480, 360)
+                            image.Save(name, If(name.ToLowerInvariant().EndsWith(".png"), Imaging.ImageFormat.Png,
+                                               If(name.ToLowerInvariant().EndsWith(".bmp"), Imaging.ImageFormat.Bmp, Imaging.ImageFormat.Jpeg)))
+                        End Using
+                    Case ".pdf"
+                        If DocumentType <> swDocumentTypes_e.swDocDRAWING Then Return False
+                        File.WriteAllBytes(name, DrawingPdf())
+                    Case Else
+                        If TypeFromPath(name) <> DocumentType Then Return False
+                        Data.Save(name)
+                        If (options And swSaveAsOptions_e.swSaveAsOptions_Copy) = 0 Then PathName = Path.GetFullPath(name)
+                End Select
+                Return File.Exists(name)
+            Catch
+                Return False
+            End Try
+        End Function
+
+        ''' <summary>Isometric view of every triangle of the part, or of the assembly's unsuppressed
+        ''' components placed by their transforms, shaded by the facet's slope.</summary>
+        Public Function RenderPreview(width As Integer, height As Integer) As Bitmap
+            Dim triangles As New List(Of Double())
+            CollectTriangles(Me, New List(Of List(Of Double)), triangles, 0)
+            Dim image As New Bitmap(width, height)
+            Using g = Graphics.FromImage(image)
+                g.Clear(Color.White)
+                g.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
+                If triangles.Count = 0 Then
+                    g.DrawString(Title, SystemFonts.DefaultFont, Brushes.Gray, 10, 10)
+                    Return image
+                End If
+                Dim project = Function(t As Double(), i As Integer) New PointF(CSng((t(i) - t(i + 2)) * 0.866), CSng(-(t(i + 1) - (t(i) + t(i + 2)) * 0.5)))
+                Dim points = triangles.SelectMany(Function(t) {project(t, 0), project(t, 3), project(t, 6)}).ToList()
+                Dim minX = points.Min(Function(p) p.X), maxX = points.Max(Function(p) p.X)
+                Dim minY = points.Min(Function(p) p.Y), maxY = points.Max(Function(p) p.Y)
+                Dim scale = 0.9F * Math.Min(width / Math.Max(maxX - minX, 0.000001F), height / Math.Max(maxY - minY, 0.000001F))
+                Dim offsetX = (width - (maxX - minX) * scale) / 2, offsetY = (height - (maxY - minY) * scale) / 2
+                ' Farthest first: the eye looks along (-1, -1, -1).
+                For Each t In triangles.OrderBy(Function(x) x(0) + x(1) + x(2) + x(3) + x(4) + x(5) + x(6) + x(7) + x(8))
+                    Dim nx = (t(4) - t(1)) * (t(8) - t(2)) - (t(5) - t(2)) * (t(7) - t(1))
+                    Dim ny = (t(5) - t(2)) * (t(6) - t(0)) - (t(3) - t(0)) * (t(8) - t(2))
+                    Dim nz = (t(3) - t(0)) * (t(7) - t(1)) - (t(4) - t(1)) * (t(6) - t(0))
+                    Dim length = Math.Sqrt(nx * nx + ny * ny + nz * nz)
+                    Dim light = If(length = 0, 0, Math.Abs(nx + ny + nz) / (length * Math.Sqrt(3)))
+                    Dim shade = CInt(70 + 160 * light)
+                    Dim corners = {project(t, 0), project(t, 3), project(t, 6)}.
+                        Select(Function(p) New PointF(offsetX + (p.X - minX) * scale, offsetY + (p.Y - minY) * scale)).ToArray()
+                    Using brush As New SolidBrush(Color.FromArgb(shade, shade, Math.Min(255, shade + 20)))
+                        g.FillPolygon(brush, corners)
+                    End Using
+                Next
+            End Using
+            Return image
+        End Function
+
+        ''' <summary>Adds doc's triangles, each moved by transforms (innermost first).</summary>
+        Private Shared Sub CollectTriangles(doc As ModelDocument, transforms As List(Of List(Of Double)), triangles As List(Of Double()), depth As Integer)
+            If depth > 30 Then Return
+            For Each face In doc.Data.Bodies.SelectMany(Function(b) b.Faces)
+                For i = 0 To face.Triangles.Count - 9 Step 9
+                    Dim t = face.Triangles.Skip(i).Take(9).ToArray()
+                    For Each m In transforms
+                        For c = 0 To 6 Step 3
+                            Dim x = t(c), y = t(c + 1), z = t(c + 2)
+                            Dim s = If(m.Count >= 13 AndAlso m(12) <> 0, m(12), 1.0)
+                            If m.Count >= 12 Then
+                                t(c) = (x * m(0) + y * m(3) + z * m(6)) * s + m(9)
+                                t(c + 1) = (x * m(1) + y * m(4) + z * m(7)) * s + m(10)
+                                t(c + 2) = (x * m(2) + y * m(5) + z * m(8)) * s + m(11)
+                            End If
+                        Next
+                    Next
+                    triangles.Add(t)
+                Next
+            Next
+            If doc.DocumentType <> swDocumentTypes_e.swDocASSEMBLY Then Return
+            Dim root = AssemblyComponent.Root(doc, "")
+            For Each child As AssemblyComponent In CType(root.GetChildren(), Object())
+                CollectComponent(child, transforms, triangles, depth + 1)
+            Next
+        End Sub
+
+        Private Shared Sub CollectComponent(component As AssemblyComponent, transforms As List(Of List(Of Double)), triangles As List(Of Double()), depth As Integer)
+            If component.IsSuppressed() OrElse depth > 30 Then Return
+            Dim inner = New List(Of List(Of Double)) From {component.Data.Transform}
+            inner.AddRange(transforms)
+            Dim doc = TryCast(component.GetModelDoc2(), ModelDocument)
+            If component.Data.Children.Count > 0 OrElse doc Is Nothing Then
+                For Each child As AssemblyComponent In CType(component.GetChildren(), Object())
+                    CollectComponent(child, inner, triangles, depth + 1)
+                Next
+            Else
+                CollectTriangles(doc, inner, triangles, depth + 1)
+            End If
+        End Sub
+
+        ''' <summary>A PDF with one page per sheet (A3 landscape when the drawing has none): the
+        ''' sheet's frame, each view as a frame at its position with its name and model, and the
+        ''' drawing's title and sheet name.</summary>
+        Public Function DrawingPdf() As Byte()
+            Const PointsPerMetre As Double = 72 / 0.0254
+            Dim sheets = If(Data.Sheets.Count > 0, Data.Sheets, New List(Of SheetData) From {New SheetData With {.Name = "Hoja1", .Width = 0.42, .Height = 0.297}})
+            Dim objects As New List(Of String) From {"<< /Type /Catalog /Pages 2 0 R >>", "", "<< /Type /Font /Subtype /Type1 /BaseFont /Helvetica /Encoding /WinAnsiEncoding >>"}
+            Dim kids As New List(Of String)
+            Dim number = Function(v As Double) v.ToString("0.##", Globalization.CultureInfo.InvariantCulture)
+            Dim text = Function(s As String) "(" & If(s, "").Replace("\", "\\").Replace("(", "\(").Replace(")", "\)") & ")"
+            For Each sheet In sheets
+                Dim w = If(sheet.Width > 0, sheet.Width, 0.42) * PointsPerMetre, h = If(sheet.Height > 0, sheet.Height, 0.297) * PointsPerMetre
+                Dim content As New StringBuilder()
+                content.AppendLine($"1 w 10 10 {number(w - 20)} {number(h - 20)} re S")
+                content.AppendLine($"BT /F1 12 Tf {number(w - 250)} 20 Td {text(Title & " - " & sheet.Name)} Tj ET")
+                For Each v In sheet.Views
+                    Dim x = If(v.Position.Count > 0, v.Position(0), 0.1) * PointsPerMetre, y = If(v.Position.Count > 1, v.Position(1), 0.1) * PointsPerMetre
+                    Dim size = 0.05 * PointsPerMetre * If(v.Scale > 0, v.Scale, 1)
+                    content.AppendLine($"0.5 w {number(x - size / 2)} {number(y - size / 2)} {number(size)} {number(size)} re S")
+                    content.AppendLine($"BT /F1 9 Tf {number(x - size / 2)} {number(y - size / 2 - 12)} Td {text(v.Name & "  " & Path.GetFileName(v.Model))} Tj ET")
+                Next
+                objects.Add($"<< /Type /Page /Parent 2 0 R /MediaBox [0 0 {number(w)} {number(h)}] /Resources << /Font << /F1 3 0 R >> >> /Contents {objects.Count + 2} 0 R >>")
+                kids.Add($"{objects.Count} 0 R")
+                objects.Add($"<< /Length {Encoding.GetEncoding(28591).GetByteCount(content.ToString())} >>" & vbLf & "stream" & vbLf & content.ToString() & "endstream")
+            Next
+            objects(1) = $"<< /Type /Pages /Kids [{String.Join(" ", kids)}] /Count {kids.Count} >>"
+
+            Dim latin1 = Encoding.GetEncoding(28591)
+            Using output As New MemoryStream()
+                Dim write = Sub(s As String)
+                                Dim bytes = latin1.GetBytes(s)
+                                output.Write(bytes, 0, bytes.Length)
+                            End Sub
+                write("%PDF-1.4" & vbLf)
+                Dim offsets As New List(Of Long)
+                For i = 0 To objects.Count - 1
+                    offsets.Add(output.Position)
+                    write($"{i + 1} 0 obj" & vbLf & objects(i) & vbLf & "endobj" & vbLf)
+                Next
+                Dim xref = output.Position
+                write($"xref" & vbLf & $"0 {objects.Count + 1}" & vbLf & "0000000000 65535 f " & vbLf)
+                For Each o In offsets
+                    write(o.ToString("0000000000") & " 00000 n " & vbLf)
+                Next
+                write($"trailer" & vbLf & $"<< /Size {objects.Count + 1} /Root 1 0 R >>" & vbLf & "startxref" & vbLf & xref & vbLf & "%%EOF" & vbLf)
+                Return output.ToArray()
+            End Using
+        End Function
+    End Class
+
+    Partial Public Class ModelDocumentExtension
+        Public Function SaveAs(Name As String, Version As Integer, Options As Integer, ExportData As Object, ByRef Errors As Integer, ByRef Warnings As Integer) As Boolean Implements ModelDocExtension.SaveAs
+            Warnings = 0
+            Dim written = Document.WriteAs(Name, Options)
+            Errors = If(written, 0, 1)
+            Return written
+        End Function
+
+        ''' <summary>True with the view's name while an exploded view is shown.</summary>
+        Public Function IsExploded(ByRef ExplodedViewName As String) As Boolean Implements ModelDocExtension.IsExploded
+            ExplodedViewName = Document.ShownExplodedView
+            Return ExplodedViewName <> ""
+        End Function
+    End Class
+
+    Partial Public Class ModelConfiguration
+        ''' <summary>The top of an assembly's component tree; Nothing for a part or a drawing.</summary>
+        Public Function GetRootComponent3(Resolve As Boolean) As Object Implements Configuration.GetRootComponent3
+            If Document.DocumentType <> swDocumentTypes_e.swDocASSEMBLY Then Return Nothing
+            Return AssemblyComponent.Root(Document, Name)
+        End Function
+    End Class
+
+    Partial Public Class ModelPropertyManager
+        Public Function GetNames() As Object Implements CustomPropertyManager.GetNames
+            Return Items.Select(Function(p) p.Name).ToArray()
+        End Function
+
+        Public Function Get4(FieldName As String, UseCached As Boolean, ByRef ValOut As String, ByRef ResolvedValOut As String) As Boolean Implements CustomPropertyManager.Get4
+            Return Get2(FieldName, ValOut, ResolvedValOut)
+        End Function
+    End Class
+
+    ''' <summary>A component of an assembly: an entry of its file's components (or children), with
+    ''' its path relative to that file; the root component stands for the assembly itself.</summary>
+    Partial Public Class AssemblyComponent
+        Implements Component2
+
+        ''' <summary>The document whose file lists this component (the assembly itself for the root).</summary>
+        Public ReadOnly Property Owner As ModelDocument
+        ''' <summary>Nothing for the root component.</summary>
+        Public ReadOnly Property Data As ComponentData
+        Private ReadOnly rootConfiguration As String
+        Private document As ModelDocument
+
+        Public Sub New(owner As ModelDocument, data As ComponentData, Optional rootConfiguration As String = "")
+            Me.Owner = owner
+            Me.Data = data
+            Me.rootConfiguration = rootConfiguration
+        End Sub
+
+        Public Shared Function Root(assembly As ModelDocument, configuration As String) As AssemblyComponent
+            Return New AssemblyComponent(assembly, Nothing, configuration)
+        End Function
+
+        Public Property Name2 As String Implements Component2.Name2
+            Get
+                Return If(Data Is Nothing, Path.GetFileNameWithoutExtension(Owner.PathName), Data.Name)
+            End Get
+            Set(value As String)
+                If Data IsNot Nothing Then Data.Name = value
+            End Set
+        End Property
+
+        Public Function GetPathName() As String Implements Component2.GetPathName
+            If Data Is Nothing Then Return Owner.PathName
+            If String.IsNullOrEmpty(Data.Path) Then Return ""
+            Return Path.GetFullPath(Path.Combine(Path.GetDirectoryName(Owner.PathName), Data.Path))
+        End Function
+
+        ''' <summary>The configuration the file names, else the referenced document's active one.</summary>
+        Public Property ReferencedConfiguration As String Implements Component2.ReferencedConfiguration
+            Get
+                If Data Is Nothing Then Return rootConfiguration
+                If Not String.IsNullOrEmpty(Data.Configuration) Then Return Data.Configuration
+                Dim doc = TryCast(GetModelDoc2(), ModelDocument)
+                Return If(doc Is Nothing, "", CType(doc.GetActiveConfiguration(), Configuration).Name)
+            End Get
+            Set(value As String)
+                If Data IsNot Nothing Then Data.Configuration = value
+            End Set
+        End Property
+
+        ''' <summary>The referenced document (the open one when it is open), Nothing when its file is missing.</summary>
+        Public Function GetModelDoc2() As Object Implements Component2.GetModelDoc2
+            If Data Is Nothing Then Return Owner
+            If document Is Nothing Then
+                Dim file = GetPathName()
+                If file = "" OrElse Not IO.File.Exists(file) Then Return Nothing
+                document = TryCast(Owner.Application?.GetOpenDocumentByName(file), ModelDocument)
+                If document Is Nothing OrElse Not String.Equals(document.PathName, file, StringComparison.OrdinalIgnoreCase) Then
+                    document = New ModelDocument(Owner.Application, file, ModelFile.Load(file))
+                End If
+            End If
+            Return document
+        End Function
+
+        ''' <summary>The entry's own children, else the components of the subassembly it references.</summary>
+        Public Function GetChildren() As Object Implements Component2.GetChildren
+            Dim list As List(Of ComponentData) = Nothing
+            Dim listedBy = Owner
+            If Data Is Nothing Then
+                list = Owner.Data.Components
+            ElseIf Data.Children.Count > 0 Then
+                list = Data.Children
+            Else
+                Dim doc = TryCast(GetModelDoc2(), ModelDocument)
+                If doc IsNot Nothing AndAlso doc.DocumentType = swDocumentTypes_e.swDocASSEMBLY Then
+                    list = doc.Data.Components
+                    listedBy = doc
+                End If
+            End If
+            If list Is Nothing Then Return New Object() {}
+            Return list.Select(Function(c) CObj(New AssemblyComponent(listedBy, c))).ToArray()
+        End Function
+
+        Public Function IsSuppressed() As Boolean Implements Component2.IsSuppressed
+            Return Data IsNot Nothing AndAlso Data.Suppressed
+        End Function
+    End Class
+
+    ''' <summary>The document's view: orientation, translation and scale, kept as set.</summary>
+    Partial Public Class DocumentView
+        Implements ModelView
+        Public Property Orientation3 As MathTransform = New TransformValues() Implements ModelView.Orientation3
+        Public Property Translation3 As MathVector = New VectorValues() Implements ModelView.Translation3
+        Public Property Scale2 As Double = 1 Implements ModelView.Scale2
+    End Class
+
+    ''' <summary>Rotation (3x3 by rows), translation and scale: 13 numbers, identity by default.</summary>
+    Partial Public Class TransformValues
+        Implements MathTransform
+        Public Property Values As Double() = {1, 0, 0, 0, 1, 0, 0, 0, 1, 0, 0, 0, 1}
+        Public ReadOnly Property ArrayData As Object Implements MathTransform.ArrayData
+            Get
+                Return Values
+            End Get
+        End Property
+    End Class
+
+    Partial Public Class VectorValues
+        Implements MathVector
+        Public Property Values As Double() = {0, 0, 0}
+        Public ReadOnly Property ArrayData As Object Implements MathVector.ArrayData
+            Get
+                Return Values
+            End Get
+        End Property
+    End Class
+
+    Partial Public Class PdfExportData
+        Implements ExportPdfData
+        Public Property ExportAs3D As Boolean Implements ExportPdfData.ExportAs3D
+    End Class
+
+End Namespace
+
+Namespace SolidWorks.Interop.swconst
+
+    Public Enum swSaveAsVersion_e
+        swSaveAsCurrentVersion = 0
+    End Enum
+
+    <Flags>
+    Public Enum swSaveAsOptions_e
+        swSaveAsOptions_Silent = 1
+        swSaveAsOptions_Copy = 2
+    End Enum
+
+    Public Enum swExportDataFileType_e
+        swExportPdfData = 1
+    End Enum
+
+End Namespace
