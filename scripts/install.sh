@@ -1,12 +1,20 @@
 #!/usr/bin/env bash
 # Installs what a new machine lacks to build, start and test the project (skips what is there).
 set -euo pipefail
-packages=(mono-complete xvfb xauth trayer)
+packages=(mono-complete xvfb xauth trayer nodejs)
 need=()
+command -v npm >/dev/null 2>&1 || need+=(npm)
 for pkg in "${packages[@]}"; do
   dpkg -s "$pkg" >/dev/null 2>&1 || need+=("$pkg")
 done
 if [ ${#need[@]} -gt 0 ]; then
   apt-get update -qq
   DEBIAN_FRONTEND=noninteractive apt-get install -y -qq "${need[@]}" >/dev/null
+fi
+# npm tools, into the project's own git-ignored .tools folder: gltf-transform (GLB normalising
+# and Draco compression for PRIVORIX, found through PLOTT3D_DRACO_CLI / PLOTT3D_NODE_EXE).
+tools="$(cd "$(dirname "$0")/.." && pwd)/.tools"
+if [ ! -e "$tools/draco/node_modules/@gltf-transform/cli/bin/cli.js" ]; then
+  mkdir -p "$tools/draco"
+  npm install --prefix "$tools/draco" --no-audit --no-fund --loglevel=error @gltf-transform/cli >/dev/null
 fi

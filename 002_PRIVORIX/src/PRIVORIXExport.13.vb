@@ -464,6 +464,23 @@ Partial Public Class PRIVORIXExport
         Return Nothing
     End Function
     ''' <summary>
+    ''' Solid and sheet (surface) bodies of a part document, hidden ones included, as an array;
+    ''' Nothing when it has none. The name is only used in the log messages.
+    ''' </summary>
+    Private Function GetBodiesForPart(swPart As PartDoc, partName As String) As Object
+        Dim collectedBodies As New List(Of Body2)()
+        Try
+            AppendBodies(collectedBodies, swPart.GetBodies2(CInt(swBodyType_e.swSolidBody), False))
+            AppendBodies(collectedBodies, swPart.GetBodies2(CInt(swBodyType_e.swSheetBody), False))
+        Catch ex As Exception
+            Debug.Print($"PartDoc.GetBodies2 falló para {partName}: {ex.Message}")
+        End Try
+        Debug.Print($"PartDoc.GetBodies2 para {partName} -> {collectedBodies.Count} cuerpos")
+        If collectedBodies.Count = 0 Then Return Nothing
+        Return collectedBodies.ToArray()
+    End Function
+
+    ''' <summary>
     ''' The body calls can return Nothing, a single body or an array. Entries that are not Body2 are
     ''' dropped.
     ''' </summary>

@@ -56,7 +56,7 @@ Partial Public Class PRIVORIXExport
                             If ApplyMaterialPropertyValuesToComponent(
                                 compData,
                                 TryGetModelMaterialPropertyValues(swCompModel),
-                                allowRuntimeCandidates:=True) Then
+                                markAsDirectColor:=True) Then
                                 Debug.Print($"Colores RGB: {compData.MaterialR:F3}, {compData.MaterialG:F3}, {compData.MaterialB:F3}")
                                 Debug.Print($"Alpha material: {compData.MaterialAlpha:F3}")
                             ElseIf ApplyAppearanceDisplayColorToComponent(compAppearance, compData) Then
@@ -64,7 +64,7 @@ Partial Public Class PRIVORIXExport
                             ElseIf ApplyMaterialPropertyValuesToComponent(
                                 compData,
                                 TryGetDocumentMaterialPropertyValues(swCompModel),
-                                allowRuntimeCandidates:=False) Then
+                                markAsDirectColor:=False) Then
                                 Debug.Print($"Color fallback documento: {compData.MaterialR:F3}, {compData.MaterialG:F3}, {compData.MaterialB:F3}")
                             End If
 
@@ -230,12 +230,12 @@ Partial Public Class PRIVORIXExport
                             If Not ApplyMaterialPropertyValuesToComponent(
                                 compData,
                                 TryGetModelMaterialPropertyValues(swCompModel),
-                                allowRuntimeCandidates:=True) Then
+                                markAsDirectColor:=True) Then
                                 If Not ApplyAppearanceDisplayColorToComponent(compAppearance, compData) Then
                                     ApplyMaterialPropertyValuesToComponent(
                                         compData,
                                         TryGetDocumentMaterialPropertyValues(swCompModel),
-                                        allowRuntimeCandidates:=False)
+                                        markAsDirectColor:=False)
                                 End If
                             End If
 

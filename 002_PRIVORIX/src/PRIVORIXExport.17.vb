@@ -6,9 +6,6 @@ Imports SolidWorks.Interop.swconst
 
 Partial Public Class PRIVORIXExport
 
-    Private Const GlbJsonChunkType As UInteger = &H4E4F534AUI
-    Private Const GlbBinChunkType As UInteger = &H4E4942UI
-
     ' =========================================================
     ' MÉTODOS PRIVADOS DE EXPORTACIÓN
     ' =========================================================

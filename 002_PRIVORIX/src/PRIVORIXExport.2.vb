@@ -479,4 +479,35 @@ Partial Public Class PRIVORIXExport
         Return outputPath
     End Function
 
+    ''' <summary>
+    ''' An explicit path is used as given (made absolute). Without one, the GLB goes beside the
+    ''' document with its name, or to the temporary folder for a document never saved.
+    ''' </summary>
+    Private Function ResolveOutputGlbPath(swModel As ModelDoc2, outputGlbPath As String) As String
+        If Not String.IsNullOrWhiteSpace(outputGlbPath) Then Return Path.GetFullPath(outputGlbPath)
+        Dim docPath As String = swModel.GetPathName()
+        If String.IsNullOrWhiteSpace(docPath) Then
+            Return Path.Combine(Path.GetTempPath(), Path.GetFileNameWithoutExtension(swModel.GetTitle()) & ".glb")
+        End If
+        Return Path.ChangeExtension(docPath, ".glb")
+    End Function
+
+    ''' <summary>
+    ''' Copies the finished GLB into GeneratedGlbProjectFolder when DuplicateGeneratedGlbIntoProjectFolder
+    ''' is set, and returns the copy's path; "" when not set or when the copy fails.
+    ''' </summary>
+    Private Function CopyGeneratedGlbToProjectFolder(outputPath As String) As String
+        If Not DuplicateGeneratedGlbIntoProjectFolder Then Return ""
+        Try
+            Dim copyPath As String = Path.Combine(GeneratedGlbProjectFolder, Path.GetFileName(outputPath))
+            If String.Equals(Path.GetFullPath(outputPath), copyPath, StringComparison.OrdinalIgnoreCase) Then Return ""
+            Directory.CreateDirectory(GeneratedGlbProjectFolder)
+            File.Copy(outputPath, copyPath, True)
+            Return copyPath
+        Catch ex As Exception
+            Debug.Print("No se pudo copiar el GLB a la carpeta del proyecto: " & ex.Message)
+            Return ""
+        End Try
+    End Function
+
 End Class

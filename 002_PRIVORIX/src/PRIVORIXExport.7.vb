@@ -135,7 +135,7 @@ Partial Public Class PRIVORIXExport
 
             Try
                 Dim entities = ConvertVariantArrayToObjectArray(rm.GetEntities())
-                For Each e In entities
+                For Each e As Object In entities
                     If e Is Nothing Then Continue For
 
                     If TypeOf e Is ModelDoc2 Then

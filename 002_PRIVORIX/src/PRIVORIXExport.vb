@@ -127,6 +127,25 @@ Partial Public Class PRIVORIXExport
         Return CompressExistingGlbInternal(inputGlbPath, outputGlbPath, showSuccessMessage)
     End Function
 
+    Public Function ExportModelToGlb(ByVal swModel As ModelDoc2, Optional ByVal outputGlbPath As String = "", Optional ByVal showSuccessMessage As Boolean = True) As String
+        Return ExportModelToGlbInternal(swModel, outputGlbPath, showSuccessMessage)
+    End Function
+
+    ''' <summary>
+    ''' Tamaño legible: 512 da "512 B", 1536 da "1.50 KB", 3145728 da "3.00 MB".
+    ''' </summary>
+    Private Function FormatFileSize(ByVal bytes As Long) As String
+        Dim units As String() = {"B", "KB", "MB", "GB"}
+        Dim size As Double = bytes
+        Dim unitIndex As Integer = 0
+        While size >= 1024.0 AndAlso unitIndex < units.Length - 1
+            size /= 1024.0
+            unitIndex += 1
+        End While
+        If unitIndex = 0 Then Return bytes.ToString(System.Globalization.CultureInfo.InvariantCulture) & " B"
+        Return size.ToString("0.00", System.Globalization.CultureInfo.InvariantCulture) & " " & units(unitIndex)
+    End Function
+
     Public Function CompressExistingGlbInternal(ByVal inputGlbPath As String, Optional ByVal outputGlbPath As String = "", Optional ByVal showSuccessMessage As Boolean = True) As String
         ' Reset before validation, so a call that throws never leaves diagnostics from the
         ' previous compression in place.
@@ -432,6 +451,71 @@ Partial Public Class PRIVORIXExport
         nextImageIndex += 1
         nextTextureIndex += 1
         Return resource
+    End Function
+
+    ''' <summary>
+    ''' glTF only embeds PNG and JPEG: those files are read as they are, any other image format is
+    ''' converted to PNG. A missing or unreadable file returns False.
+    ''' </summary>
+    Private Function TryReadTextureImageBytes(ByVal texturePath As String, ByRef mimeType As String, ByRef imageBytes As Byte()) As Boolean
+        mimeType = ""
+        imageBytes = Nothing
+        Try
+            If String.IsNullOrWhiteSpace(texturePath) OrElse Not File.Exists(texturePath) Then Return False
+            Select Case Path.GetExtension(texturePath).ToLowerInvariant()
+                Case ".png"
+                    mimeType = "image/png"
+                    imageBytes = File.ReadAllBytes(texturePath)
+                Case ".jpg", ".jpeg"
+                    mimeType = "image/jpeg"
+                    imageBytes = File.ReadAllBytes(texturePath)
+                Case Else
+                    Using bmp As New System.Drawing.Bitmap(texturePath)
+                        Using ms As New MemoryStream()
+                            bmp.Save(ms, System.Drawing.Imaging.ImageFormat.Png)
+                            imageBytes = ms.ToArray()
+                        End Using
+                    End Using
+                    mimeType = "image/png"
+            End Select
+            Return imageBytes IsNot Nothing AndAlso imageBytes.Length > 0
+        Catch ex As Exception
+            Debug.Print("No se pudo leer la textura '" & texturePath & "': " & ex.Message)
+            mimeType = ""
+            imageBytes = Nothing
+            Return False
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' A placeholder checker is a texture named "checker" or an image of only two colours, which
+    ''' the appearance leaves in place of a missing picture. The answer is cached per path.
+    ''' </summary>
+    Private Function IsPlaceholderCheckerTexture(ByVal texturePath As String) As Boolean
+        If String.IsNullOrWhiteSpace(texturePath) Then Return False
+        Dim cached As Boolean
+        If PlaceholderCheckerTextureCache.TryGetValue(texturePath, cached) Then Return cached
+        Dim isChecker As Boolean = Path.GetFileNameWithoutExtension(texturePath).IndexOf("checker", StringComparison.OrdinalIgnoreCase) >= 0
+        If Not isChecker Then
+            Try
+                If File.Exists(texturePath) Then
+                    Using bmp As New System.Drawing.Bitmap(texturePath)
+                        Dim colours As New HashSet(Of Integer)()
+                        Dim stepX As Integer = Math.Max(1, bmp.Width \ 64)
+                        Dim stepY As Integer = Math.Max(1, bmp.Height \ 64)
+                        For y As Integer = 0 To bmp.Height - 1 Step stepY
+                            For x As Integer = 0 To bmp.Width - 1 Step stepX
+                                colours.Add(bmp.GetPixel(x, y).ToArgb())
+                            Next
+                        Next
+                        isChecker = colours.Count = 2
+                    End Using
+                End If
+            Catch
+            End Try
+        End If
+        PlaceholderCheckerTextureCache(texturePath) = isChecker
+        Return isChecker
     End Function
 
 End Class
