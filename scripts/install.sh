@@ -1,7 +1,7 @@
 #!/usr/bin/env bash
 # Installs what a new machine lacks to build, start and test the project (skips what is there).
 set -euo pipefail
-packages=(mono-complete xvfb xauth trayer nodejs)
+packages=(mono-complete xvfb xauth trayer openssl ca-certificates nodejs)
 need=()
 command -v npm >/dev/null 2>&1 || need+=(npm)
 for pkg in "${packages[@]}"; do
@@ -18,3 +18,5 @@ if [ ! -e "$tools/draco/node_modules/@gltf-transform/cli/bin/cli.js" ]; then
   mkdir -p "$tools/draco"
   npm install --prefix "$tools/draco" --no-audit --no-fund --loglevel=error @gltf-transform/cli >/dev/null
 fi
+# The AR server stand-in: hosts entries and the local CA Mono trusts.
+bash "$(dirname "$0")/ar-hosts.sh"
