@@ -1,7 +1,7 @@
 ' Stand-in for the CAD host (SolidWorks): the members 001_ArTreeView calls (F_ExportAR and its
-' export engine), over the JSON model of ModelFile.vb (format at the top of SldWorks.vb):
-' components and their tree, exploded view names, the active view, user preferences, and SaveAs,
-' which writes a real file of the asked kind: a PNG preview of the model's triangles, a PDF of a
+' export engine) that PrivorixMembers.vb does not hold, over the JSON model of ModelFile.vb
+' (format at the top of SldWorks.vb): the host version, preferences, document visibility, the
+' active view's position, property names, and SaveAs, which writes a real file of the asked kind: a PNG preview of the model's triangles, a PDF of a
 ' drawing's sheets and views, or a JSON copy of the document.
 Imports System.Drawing
 Imports System.IO
@@ -14,30 +14,20 @@ Namespace SolidWorks.Interop.sldworks
     Partial Public Interface SldWorks
         Function RevisionNumber() As String
         Function GetUserPreferenceIntegerValue(UserPreferenceValue As Integer) As Integer
-        Function SetUserPreferenceIntegerValue(UserPreferenceValue As Integer, Value As Integer) As Boolean
         Function GetExportFileData(FileType As Integer) As Object
     End Interface
 
     Partial Public Interface ModelDoc2
         Property Visible As Boolean
-        ReadOnly Property ActiveView As Object
-        Sub GraphicsRedraw2()
-        Function SaveAs3(NewName As String, SaveAsVersion As Integer, Options As Integer) As Integer
         Function ShowConfiguration2(Name As String) As Boolean
     End Interface
 
     Partial Public Interface AssemblyDoc
-        Function GetExplodedViewNames2(Configuration As String) As Object
         Function ResolveAllLightWeightComponents(WarnUser As Boolean) As Integer
     End Interface
 
     Partial Public Interface ModelDocExtension
         Function SaveAs(Name As String, Version As Integer, Options As Integer, ExportData As Object, ByRef Errors As Integer, ByRef Warnings As Integer) As Boolean
-        Function IsExploded(ByRef ExplodedViewName As String) As Boolean
-    End Interface
-
-    Partial Public Interface Configuration
-        Function GetRootComponent3(Resolve As Boolean) As Object
     End Interface
 
     Partial Public Interface CustomPropertyManager
@@ -45,23 +35,10 @@ Namespace SolidWorks.Interop.sldworks
         Function Get4(FieldName As String, UseCached As Boolean, ByRef ValOut As String, ByRef ResolvedValOut As String) As Boolean
     End Interface
 
-    Partial Public Interface Component2
-        Property Name2 As String
-        Function GetPathName() As String
-        Property ReferencedConfiguration As String
-        Function GetModelDoc2() As Object
-        Function GetChildren() As Object
-        Function IsSuppressed() As Boolean
-    End Interface
-
     Partial Public Interface ModelView
         Property Orientation3 As MathTransform
         Property Translation3 As MathVector
         Property Scale2 As Double
-    End Interface
-
-    Partial Public Interface MathTransform
-        ReadOnly Property ArrayData As Object
     End Interface
 
     Partial Public Interface MathVector
@@ -73,8 +50,6 @@ Namespace SolidWorks.Interop.sldworks
     End Interface
 
     Partial Public Class SldWorksClass
-        Private ReadOnly integerPreferences As New Dictionary(Of Integer, Integer)
-
         ''' <summary>The host version the stand-in plays: 31 (2023).</summary>
         Public Function RevisionNumber() As String Implements SldWorks.RevisionNumber
             Return "31.0.0"
@@ -86,11 +61,6 @@ Namespace SolidWorks.Interop.sldworks
             Return value
         End Function
 
-        Public Function SetUserPreferenceIntegerValue(UserPreferenceValue As Integer, Value As Integer) As Boolean Implements SldWorks.SetUserPreferenceIntegerValue
-            integerPreferences(UserPreferenceValue) = Value
-            Return True
-        End Function
-
         ''' <summary>PDF export settings for swExportPdfData; Nothing for any other kind.</summary>
         Public Function GetExportFileData(FileType As Integer) As Object Implements SldWorks.GetExportFileData
             Return If(FileType = swExportDataFileType_e.swExportPdfData, New PdfExportData(), Nothing)
@@ -98,35 +68,10 @@ Namespace SolidWorks.Interop.sldworks
     End Class
 
     Partial Public Class ModelDocument
-        Private view As DocumentView
-        ''' <summary>Name of the exploded view shown ("" when the model is shown collapsed).</summary>
-        Public Property ShownExplodedView As String = ""
-
         Public Property Visible As Boolean = True Implements ModelDoc2.Visible
-
-        Public ReadOnly Property ActiveView As Object Implements ModelDoc2.ActiveView
-            Get
-                If view Is Nothing Then view = New DocumentView()
-                Return view
-            End Get
-        End Property
-
-        Public Sub GraphicsRedraw2() Implements ModelDoc2.GraphicsRedraw2
-        End Sub
 
         Private Function ShowConfigurationByName(Name As String) As Boolean Implements ModelDoc2.ShowConfiguration2
             Return ShowConfiguration2(Name)
-        End Function
-
-        ''' <summary>0 when the file was written, 1 otherwise.</summary>
-        Public Function SaveAs3(NewName As String, SaveAsVersion As Integer, Options As Integer) As Integer Implements ModelDoc2.SaveAs3
-            Return If(WriteAs(NewName, Options), 0, 1)
-        End Function
-
-        Public Function GetExplodedViewNames2(Configuration As String) As Object Implements AssemblyDoc.GetExplodedViewNames2
-            Return Data.ExplodedViews.Where(Function(v) String.IsNullOrEmpty(v.Configuration) OrElse
-                                                     String.Equals(v.Configuration, Configuration, StringComparison.OrdinalIgnoreCase)).
-                                      Select(Function(v) v.Name).ToArray()
         End Function
 
         ''' <summary>The stand-in loads every component in full: nothing is lightweight.</summary>
@@ -135,8 +80,7 @@ Namespace SolidWorks.Interop.sldworks
         End Function
 
         ''' <summary>Writes the document as the extension asks: .png/.jpg/.bmp a preview of the
-        ''' model, .pdf a drawing's sheets, the document's own extension a JSON copy. Without the
-        ''' Copy option a copy becomes the document's path.</summary>
+        ''' model, .pdf a drawing's sheets, the host's own kinds a JSON copy.</summary>
         Public Function WriteAs(name As String, options As Integer) As Boolean
             Try
                 Select Case Path.GetExtension(name).ToLowerInvariant()
@@ -149,9 +93,8 @@ Namespace SolidWorks.Interop.sldworks
                         If DocumentType <> swDocumentTypes_e.swDocDRAWING Then Return False
                         File.WriteAllBytes(name, DrawingPdf())
                     Case Else
-                        If TypeFromPath(name) <> DocumentType Then Return False
+                        If TypeFromPath(name) = swDocumentTypes_e.swDocNONE Then Return False
                         Data.Save(name)
-                        If (options And swSaveAsOptions_e.swSaveAsOptions_Copy) = 0 Then PathName = Path.GetFullPath(name)
                 End Select
                 Return File.Exists(name)
             Catch
@@ -217,19 +160,18 @@ Namespace SolidWorks.Interop.sldworks
                 Next
             Next
             If doc.DocumentType <> swDocumentTypes_e.swDocASSEMBLY Then Return
-            Dim root = AssemblyComponent.Root(doc, "")
-            For Each child As AssemblyComponent In CType(root.GetChildren(), Object())
+            For Each child In doc.Components()
                 CollectComponent(child, transforms, triangles, depth + 1)
             Next
         End Sub
 
-        Private Shared Sub CollectComponent(component As AssemblyComponent, transforms As List(Of List(Of Double)), triangles As List(Of Double()), depth As Integer)
+        Private Shared Sub CollectComponent(component As ModelComponent, transforms As List(Of List(Of Double)), triangles As List(Of Double()), depth As Integer)
             If component.IsSuppressed() OrElse depth > 30 Then Return
             Dim inner = New List(Of List(Of Double)) From {component.Data.Transform}
             inner.AddRange(transforms)
-            Dim doc = TryCast(component.GetModelDoc2(), ModelDocument)
-            If component.Data.Children.Count > 0 OrElse doc Is Nothing Then
-                For Each child As AssemblyComponent In CType(component.GetChildren(), Object())
+            Dim doc = component.Model
+            If doc Is Nothing OrElse doc.DocumentType = swDocumentTypes_e.swDocASSEMBLY OrElse component.Data.Children.Count > 0 Then
+                For Each child In component.Children()
                     CollectComponent(child, inner, triangles, depth + 1)
                 Next
             Else
@@ -294,20 +236,6 @@ Namespace SolidWorks.Interop.sldworks
             Errors = If(written, 0, 1)
             Return written
         End Function
-
-        ''' <summary>True with the view's name while an exploded view is shown.</summary>
-        Public Function IsExploded(ByRef ExplodedViewName As String) As Boolean Implements ModelDocExtension.IsExploded
-            ExplodedViewName = Document.ShownExplodedView
-            Return ExplodedViewName <> ""
-        End Function
-    End Class
-
-    Partial Public Class ModelConfiguration
-        ''' <summary>The top of an assembly's component tree; Nothing for a part or a drawing.</summary>
-        Public Function GetRootComponent3(Resolve As Boolean) As Object Implements Configuration.GetRootComponent3
-            If Document.DocumentType <> swDocumentTypes_e.swDocASSEMBLY Then Return Nothing
-            Return AssemblyComponent.Root(Document, Name)
-        End Function
     End Class
 
     Partial Public Class ModelPropertyManager
@@ -320,111 +248,11 @@ Namespace SolidWorks.Interop.sldworks
         End Function
     End Class
 
-    ''' <summary>A component of an assembly: an entry of its file's components (or children), with
-    ''' its path relative to that file; the root component stands for the assembly itself.</summary>
-    Partial Public Class AssemblyComponent
-        Implements Component2
-
-        ''' <summary>The document whose file lists this component (the assembly itself for the root).</summary>
-        Public ReadOnly Property Owner As ModelDocument
-        ''' <summary>Nothing for the root component.</summary>
-        Public ReadOnly Property Data As ComponentData
-        Private ReadOnly rootConfiguration As String
-        Private document As ModelDocument
-
-        Public Sub New(owner As ModelDocument, data As ComponentData, Optional rootConfiguration As String = "")
-            Me.Owner = owner
-            Me.Data = data
-            Me.rootConfiguration = rootConfiguration
-        End Sub
-
-        Public Shared Function Root(assembly As ModelDocument, configuration As String) As AssemblyComponent
-            Return New AssemblyComponent(assembly, Nothing, configuration)
-        End Function
-
-        Public Property Name2 As String Implements Component2.Name2
-            Get
-                Return If(Data Is Nothing, Path.GetFileNameWithoutExtension(Owner.PathName), Data.Name)
-            End Get
-            Set(value As String)
-                If Data IsNot Nothing Then Data.Name = value
-            End Set
-        End Property
-
-        Public Function GetPathName() As String Implements Component2.GetPathName
-            If Data Is Nothing Then Return Owner.PathName
-            If String.IsNullOrEmpty(Data.Path) Then Return ""
-            Return Path.GetFullPath(Path.Combine(Path.GetDirectoryName(Owner.PathName), Data.Path))
-        End Function
-
-        ''' <summary>The configuration the file names, else the referenced document's active one.</summary>
-        Public Property ReferencedConfiguration As String Implements Component2.ReferencedConfiguration
-            Get
-                If Data Is Nothing Then Return rootConfiguration
-                If Not String.IsNullOrEmpty(Data.Configuration) Then Return Data.Configuration
-                Dim doc = TryCast(GetModelDoc2(), ModelDocument)
-                Return If(doc Is Nothing, "", CType(doc.GetActiveConfiguration(), Configuration).Name)
-            End Get
-            Set(value As String)
-                If Data IsNot Nothing Then Data.Configuration = value
-            End Set
-        End Property
-
-        ''' <summary>The referenced document (the open one when it is open), Nothing when its file is missing.</summary>
-        Public Function GetModelDoc2() As Object Implements Component2.GetModelDoc2
-            If Data Is Nothing Then Return Owner
-            If document Is Nothing Then
-                Dim file = GetPathName()
-                If file = "" OrElse Not IO.File.Exists(file) Then Return Nothing
-                document = TryCast(Owner.Application?.GetOpenDocumentByName(file), ModelDocument)
-                If document Is Nothing OrElse Not String.Equals(document.PathName, file, StringComparison.OrdinalIgnoreCase) Then
-                    document = New ModelDocument(Owner.Application, file, ModelFile.Load(file))
-                End If
-            End If
-            Return document
-        End Function
-
-        ''' <summary>The entry's own children, else the components of the subassembly it references.</summary>
-        Public Function GetChildren() As Object Implements Component2.GetChildren
-            Dim list As List(Of ComponentData) = Nothing
-            Dim listedBy = Owner
-            If Data Is Nothing Then
-                list = Owner.Data.Components
-            ElseIf Data.Children.Count > 0 Then
-                list = Data.Children
-            Else
-                Dim doc = TryCast(GetModelDoc2(), ModelDocument)
-                If doc IsNot Nothing AndAlso doc.DocumentType = swDocumentTypes_e.swDocASSEMBLY Then
-                    list = doc.Data.Components
-                    listedBy = doc
-                End If
-            End If
-            If list Is Nothing Then Return New Object() {}
-            Return list.Select(Function(c) CObj(New AssemblyComponent(listedBy, c))).ToArray()
-        End Function
-
-        Public Function IsSuppressed() As Boolean Implements Component2.IsSuppressed
-            Return Data IsNot Nothing AndAlso Data.Suppressed
-        End Function
-    End Class
-
-    ''' <summary>The document's view: orientation, translation and scale, kept as set.</summary>
-    Partial Public Class DocumentView
-        Implements ModelView
-        Public Property Orientation3 As MathTransform = New TransformValues() Implements ModelView.Orientation3
+    ''' <summary>The view's orientation, translation and scale as the exporter sets them back.</summary>
+    Partial Public Class ModelViewObject
+        Public Property Orientation3 As MathTransform = TransformObject.FromComponent(Nothing) Implements ModelView.Orientation3
         Public Property Translation3 As MathVector = New VectorValues() Implements ModelView.Translation3
         Public Property Scale2 As Double = 1 Implements ModelView.Scale2
-    End Class
-
-    ''' <summary>Rotation (3x3 by rows), translation and scale: 13 numbers, identity by default.</summary>
-    Partial Public Class TransformValues
-        Implements MathTransform
-        Public Property Values As Double() = {1, 0, 0, 0, 1, 0, 0, 0, 1, 0, 0, 0, 1}
-        Public ReadOnly Property ArrayData As Object Implements MathTransform.ArrayData
-            Get
-                Return Values
-            End Get
-        End Property
     End Class
 
     Partial Public Class VectorValues
@@ -445,16 +273,6 @@ Namespace SolidWorks.Interop.sldworks
 End Namespace
 
 Namespace SolidWorks.Interop.swconst
-
-    Public Enum swSaveAsVersion_e
-        swSaveAsCurrentVersion = 0
-    End Enum
-
-    <Flags>
-    Public Enum swSaveAsOptions_e
-        swSaveAsOptions_Silent = 1
-        swSaveAsOptions_Copy = 2
-    End Enum
 
     Public Enum swExportDataFileType_e
         swExportPdfData = 1
