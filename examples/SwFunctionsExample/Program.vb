@@ -30,6 +30,8 @@ Module Program
                 Console.WriteLine($"  {c.Name} {p.Key} = {p.Value} (leída: {LeerPropiedadConfiguracion(model, c.Name, p.Key)})")
             Next
         Next
+        ' SQL look-ups (stubs/SqlServer): connection string, query, field, then table, column to search and value.
+        If args.Length > 6 Then Console.WriteLine($"SQL {args(3)}: {String.Join(", ", GetFieldValuesFromQuery(args(1), args(2), args(3)))}; {args(3)} donde {args(5)} = {args(6)}: {Buscar_unico_valor_sql(args(1), args(4), args(3), args(5), args(6))}")
         Return 0
     End Function
 End Module
