@@ -551,6 +551,7 @@ Public Module Funciones_generales
                 IsDerived = False
             End If
         Next
+        Return config1
     End Function
     ''' <summary>
     ''' Obtiene las configuraciones de un modelo de SolidWorks.

@@ -219,6 +219,14 @@ Namespace SolidWorks.Interop.sldworks
         End Function
     End Class
 
+    ''' <summary>The stand-in host is version 2023: its versioned ProgId (year - 2000 + 8), which
+    ''' CreateObject needs when a version is asked for; other versions are not installed.</summary>
+    <ProgId("SldWorks.Application.31")>
+    <ComVisible(True)>
+    Public Class SldWorksClass31
+        Inherits SldWorksClass
+    End Class
+
     ''' <summary>The DocumentSpecification GetOpenDocSpec hands out.</summary>
     Partial Public Class OpenSpecification
         Implements DocumentSpecification
