@@ -15,6 +15,8 @@ Module Program
         Dim model As ModelDoc2 = swFile.Model
         Console.WriteLine($"Archivo: {swFile.FullName} ({swFile.DocumentType}, título {swFile.DocumentTitle})")
         Console.WriteLine($"Documento abierto: {Comprobar_doc_abierto(model)}, pieza: {es_pieza(model)}, plano: {es_plano(model)}")
+        Dim releido As ModelDoc2 = abrir_archivo(swApp, args(0), True)
+        Console.WriteLine($"abrir_archivo (solo lectura): tipo {releido?.GetType()}, configuraciones {String.Join(", ", CType(obtener_nombres_configuraciones_modelo(model), String()))}")
         Dim activa As String = nombre_conf_activa(model)
         Console.WriteLine($"Configuración activa: {activa}")
         For Each conf In GetConfigurations(model)
