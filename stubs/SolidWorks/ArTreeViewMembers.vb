@@ -103,7 +103,7 @@ Namespace SolidWorks.Interop.sldworks
         End Function
 
         ''' <summary>Isometric view of every triangle of the part, or of the assembly's unsuppressed
-        ''' components placed by their transforms, shaded by the facet's slope.</summary>
+        ''' components placed by their transforms, each facet shaded by its slope to the light.</summary>
         Public Function RenderPreview(width As Integer, height As Integer) As Bitmap
             Dim triangles As New List(Of Double())
             CollectTriangles(Me, New List(Of List(Of Double)), triangles, 0)
@@ -127,7 +127,8 @@ Namespace SolidWorks.Interop.sldworks
                     Dim ny = (t(5) - t(2)) * (t(6) - t(0)) - (t(3) - t(0)) * (t(8) - t(2))
                     Dim nz = (t(3) - t(0)) * (t(7) - t(1)) - (t(4) - t(1)) * (t(6) - t(0))
                     Dim length = Math.Sqrt(nx * nx + ny * ny + nz * nz)
-                    Dim light = If(length = 0, 0, Math.Abs(nx + ny + nz) / (length * Math.Sqrt(3)))
+                    ' Light from above and a little to the side, so the faces the eye sees differ.
+                    Dim light = If(length = 0, 0, Math.Abs(0.3 * nx + ny + 0.6 * nz) / (length * Math.Sqrt(1.45)))
                     Dim shade = CInt(70 + 160 * light)
                     Dim corners = {project(t, 0), project(t, 3), project(t, 6)}.
                         Select(Function(p) New PointF(offsetX + (p.X - minX) * scale, offsetY + (p.Y - minY) * scale)).ToArray()
