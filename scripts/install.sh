@@ -10,3 +10,13 @@ if [ ${#need[@]} -gt 0 ]; then
   apt-get update -qq
   DEBIAN_FRONTEND=noninteractive apt-get install -y -qq "${need[@]}" >/dev/null
 fi
+# Mono's registry stands in for Windows'. Windows gives every machine a MachineGuid when it is
+# installed; give Mono's registry this machine's (from /etc/machine-id, else a new one) once.
+crypto=/etc/mono/registry/LocalMachine/software/microsoft/cryptography
+if [ ! -f "$crypto/values.xml" ]; then
+  id=$(tr -d '-' < /etc/machine-id 2>/dev/null || true)
+  [ ${#id} -eq 32 ] || id=$(tr -d '-' < /proc/sys/kernel/random/uuid)
+  mkdir -p "$crypto"
+  printf '<values>\n  <value name="MachineGuid" type="string">%s-%s-%s-%s-%s</value>\n</values>\n' \
+    "${id:0:8}" "${id:8:4}" "${id:12:4}" "${id:16:4}" "${id:20:12}" > "$crypto/values.xml"
+fi

@@ -32,11 +32,9 @@ Public Module Traducir
                 ' Only entries for the requested language are kept. With "es", "lblTitle_es"
                 ' matches and "lblTitle_en" is skipped.
                 If node.Name.EndsWith("_" & languageCode) Then
-                    ' This strips "_" plus the code. "lblTitle_es" has 11 characters, and removing
-                    ' 2 + 1 leaves "lblTitle".
-                    Dim constantName As String = node.Name.Substring(0, node.Name.Length - languageCode.Length - 1) ' Eliminar el idioma del sufijo
-                    ' If two entries reduce to the same base name, the later one in the file wins.
-                    translations(constantName) = node.GetValue(CType(Nothing, System.ComponentModel.Design.ITypeResolutionService)).ToString
+                    ' The key keeps its language suffix ("lblTitle_es"), as TranslateMessage and
+                    ' ApplyMessageTranslations look it up.
+                    translations(node.Name) = node.GetValue(CType(Nothing, System.ComponentModel.Design.ITypeResolutionService)).ToString
                 End If
             Next
         End Using
