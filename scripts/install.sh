@@ -1,7 +1,7 @@
 #!/usr/bin/env bash
 # Installs what a new machine lacks to build, start and test the project (skips what is there).
 set -euo pipefail
-packages=(mono-complete xvfb xauth trayer)
+packages=(mono-complete xvfb xauth trayer openssl ca-certificates)
 need=()
 for pkg in "${packages[@]}"; do
   dpkg -s "$pkg" >/dev/null 2>&1 || need+=("$pkg")
@@ -20,3 +20,5 @@ if [ ! -f "$crypto/values.xml" ]; then
   printf '<values>\n  <value name="MachineGuid" type="string">%s-%s-%s-%s-%s</value>\n</values>\n' \
     "${id:0:8}" "${id:8:4}" "${id:12:4}" "${id:16:4}" "${id:20:12}" > "$crypto/values.xml"
 fi
+# The AR server stand-in: hosts entries and the local CA Mono trusts.
+bash "$(dirname "$0")/ar-hosts.sh"

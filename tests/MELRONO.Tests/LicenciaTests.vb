@@ -113,6 +113,7 @@ Public Class LicenciaTests
             writer.AddResource("button1_en", "Check")
             writer.AddResource("button1_es", "Comprobar")
             writer.AddResource("MSG_Licencia_Activada_en", "Licence activated")
+            writer.AddResource("MSG_Licencia_Activada_es", "Licencia activada")
         End Using
         Dim original As String = Messages_LicManager.MSG_Licencia_Activada
         Try
@@ -132,13 +133,15 @@ Public Class LicenciaTests
                 Assert.Equal("Licensing", form.Text)
             End Using
 
-            ' Messages are looked up by name with the module's language ("es" by default).
+            LoadMessageTranslations(archivo, "en", GetType(Messages_LicManager))
+            Assert.Equal("Licence activated", Messages_LicManager.MSG_Licencia_Activada)
+
+            ' Messages come in the language last loaded; a name without an entry stays as it is.
             LoadTranslations(archivo, "es")
             Assert.Equal("Comprobar", TranslateMessage("button1"))
             Assert.Equal("Form1", TranslateMessage("Form1"))
-
-            LoadMessageTranslations(archivo, "en", GetType(Messages_LicManager))
-            Assert.Equal("Licence activated", Messages_LicManager.MSG_Licencia_Activada)
+            ApplyMessageTranslations()
+            Assert.Equal("Licencia activada", Messages_LicManager.MSG_Licencia_Activada)
         Finally
             Messages_LicManager.MSG_Licencia_Activada = original
             File.Delete(archivo)
