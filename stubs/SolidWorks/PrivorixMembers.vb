@@ -265,12 +265,11 @@ Namespace SolidWorks.Interop.sldworks
         Public Sub GraphicsRedraw2() Implements ModelDoc2.GraphicsRedraw2
         End Sub
 
-        ''' <summary>Writes the model under another name when it is one of the host's own kinds;
-        ''' 0 on success, 1 for a kind this stand-in cannot write.</summary>
+        ''' <summary>Writes the model under another name (one of the host's own kinds, or a
+        ''' preview image / drawing PDF: WriteAs in ArTreeViewMembers.vb); 0 on success, 1 for a
+        ''' kind this stand-in cannot write.</summary>
         Public Function SaveAs3(NewName As String, SaveAsVersion As Integer, Options As Integer) As Integer Implements ModelDoc2.SaveAs3
-            If TypeFromPath(NewName) = swDocumentTypes_e.swDocNONE Then Return 1
-            Data.Save(NewName)
-            Return 0
+            Return If(WriteAs(NewName, Options), 0, 1)
         End Function
 
         Public Function GetBodies2(BodyType As Integer, BVisibleOnly As Boolean) As Object Implements PartDoc.GetBodies2
