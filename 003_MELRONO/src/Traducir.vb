@@ -84,9 +84,9 @@ Public Module Traducir
 
     ' Función para traducir mensajes dinámicos (describe el nombre de la constante)
     Public Function TranslateMessage(constantName As String) As String
-        ' The key is built with the module-level languageCode, not with the code passed to any
-        ' loader. For "btnOk" and "en" it looks up "btnOk_en".
-        Dim translatedMessage As String = constantName & "_" & languageCode
+        ' LoadTranslations stores each entry under its name without the language suffix, so the
+        ' language is the one last loaded.
+        Dim translatedMessage As String = constantName
         If translations.ContainsKey(translatedMessage) Then
             Return translations(translatedMessage)
         Else
@@ -235,13 +235,11 @@ Public Module Traducir
         Dim constantFields As FieldInfo() = messagesType.GetFields(BindingFlags.Static Or BindingFlags.Public Or BindingFlags.FlattenHierarchy)
 
         For Each field As FieldInfo In constantFields
-            ' Only Const fields are considered here, unlike the loaders, which accept any
-            ' non-ReadOnly String field.
-            If field.IsLiteral AndAlso Not field.IsInitOnly Then
-                Dim constantName As String = field.Name & "_" & languageCode
+            ' The messages are public String variables, not constants, as in the loaders.
+            If Not field.IsInitOnly AndAlso field.FieldType Is GetType(String) Then
+                Dim constantName As String = field.Name
 
-                ' The lookup uses the field name plus the module-level languageCode, for example
-                ' "ERR_LICENSE_es".
+                ' The lookup uses the field name, for example "MSG_Licencia_Activada".
                 If translations.ContainsKey(constantName) Then
                     ' Recuperar la constante Field de Messages_LicManager
                     Dim targetField As FieldInfo = messagesType.GetField(field.Name, BindingFlags.Static Or BindingFlags.Public Or BindingFlags.FlattenHierarchy)
