@@ -24,5 +24,10 @@ if [ -z "${DISPLAY:-}" ]; then
   Xvfb "$DISPLAY" -screen 0 1024x768x24 -nolisten tcp &
   sleep 1
 fi
-pgrep -x trayer >/dev/null || { trayer --edge bottom --align right --widthtype pixel --width 120 --height 40 --transparent false --tint 0xcccccc & sleep 1; }
+# A tray is started unless a trayer already runs on this display.
+tray=""
+for pid in $(pgrep -x trayer || true); do
+  tr '\0' '\n' < "/proc/$pid/environ" 2>/dev/null | grep -qx "DISPLAY=$DISPLAY" && tray=$pid
+done
+[ -n "$tray" ] || { trayer --edge bottom --align right --widthtype pixel --width 120 --height 40 --transparent false --tint 0xcccccc & sleep 1; }
 exec mono 005_ObdaDor/src/bin/Debug/net48/ObdaDor.exe
