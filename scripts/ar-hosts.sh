@@ -1,8 +1,9 @@
 #!/usr/bin/env bash
 # Prepares this machine for the AR server stand-in (stubs/ArServer): maps api.dalrelio.example and
 # ar.dalrelio.example to 127.0.0.1 in /etc/hosts, makes a local CA and a server certificate for
-# both names in .tools/ar/ (never committed), and makes the system and Mono trust that CA.
-# Skips what is already done. Needs root (install.sh runs it).
+# both names in /var/lib/dalrelio-ar (or $DALRELIO_AR_CERTS; one per machine, never in the
+# repository), and makes the system and Mono trust that CA. Skips what is already done. Needs
+# root (install.sh runs it).
 set -euo pipefail
 cd "$(dirname "$0")/.."
 hosts="api.dalrelio.example ar.dalrelio.example"
@@ -10,10 +11,11 @@ if ! grep -q "ar.dalrelio.example" /etc/hosts; then
   echo "127.0.0.1 $hosts" >> /etc/hosts
 fi
 
-dir=.tools/ar
+dir="${DALRELIO_AR_CERTS:-/var/lib/dalrelio-ar}"
 mkdir -p "$dir"
 if [ ! -f "$dir/server.pfx" ]; then
-  openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj "/CN=Dalrelio AR local CA" \
+  # The CA gets a subject of its own: Mono files trusted CAs by subject hash.
+  openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj "/CN=Dalrelio AR local CA $(hostname) $(date +%s)" \
     -addext "basicConstraints=critical,CA:TRUE" -addext "keyUsage=critical,keyCertSign,cRLSign" \
     -keyout "$dir/ca.key" -out "$dir/ca.crt" 2>/dev/null
   openssl req -newkey rsa:2048 -nodes -subj "/CN=api.dalrelio.example" \
@@ -29,10 +31,10 @@ fi
 
 # Trust: the system bundle, then Mono's store from it.
 fingerprint=$(openssl x509 -in "$dir/ca.crt" -noout -fingerprint -sha256 | cut -d= -f2 | tr -d :)
-if [ ! -f /usr/local/share/ca-certificates/dalrelio-ar-ca.crt ] || \
-   ! cmp -s "$dir/ca.crt" /usr/local/share/ca-certificates/dalrelio-ar-ca.crt || \
+if [ ! -f /usr/local/share/ca-certificates/dalrelio-ar-local-ca.crt ] || \
+   ! cmp -s "$dir/ca.crt" /usr/local/share/ca-certificates/dalrelio-ar-local-ca.crt || \
    [ "$(cat "$dir/trusted" 2>/dev/null)" != "$fingerprint" ]; then
-  cp "$dir/ca.crt" /usr/local/share/ca-certificates/dalrelio-ar-ca.crt
+  cp "$dir/ca.crt" /usr/local/share/ca-certificates/dalrelio-ar-local-ca.crt
   update-ca-certificates >/dev/null 2>&1
   cert-sync --quiet /etc/ssl/certs/ca-certificates.crt >/dev/null
   echo "$fingerprint" > "$dir/trusted"

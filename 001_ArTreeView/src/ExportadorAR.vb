@@ -1351,7 +1351,7 @@ Public Class ExportadorAR
                         ' file name.
                         Dim metadatos As New Dictionary(Of String, String)(CType(lector.Info, IDictionary(Of String, String)))
                         metadatos("Title") = Path.GetFileNameWithoutExtension(rutaPdf)
-                        stamper.MoreInfo = CType(metadatos, IDictionary(Of String, String))
+                        stamper.MoreInfo = New System.util.NullValueDictionary(Of String, String)(metadatos)
                     End Using
                 End Using
             End Using

@@ -40,16 +40,13 @@ Public Class ServidorAR
         _puerto = puerto
     End Sub
 
-    ''' <summary>The server certificate: .tools/ar/server.pfx, made by scripts/ar-hosts.sh, looked
-    ''' for upwards from this program's folder.</summary>
+    ''' <summary>The server certificate made by scripts/ar-hosts.sh: server.pfx in
+    ''' $DALRELIO_AR_CERTS, by default /var/lib/dalrelio-ar.</summary>
     Public Shared Function CertificadoPredeterminado() As X509Certificate2
-        Dim carpeta = New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
-        Do While carpeta IsNot Nothing
-            Dim ruta = Path.Combine(carpeta.FullName, ".tools", "ar", "server.pfx")
-            If File.Exists(ruta) Then Return New X509Certificate2(ruta, "dalrelio", X509KeyStorageFlags.Exportable)
-            carpeta = carpeta.Parent
-        Loop
-        Throw New FileNotFoundException("No .tools/ar/server.pfx found: run scripts/ar-hosts.sh first.")
+        Dim carpeta = Environment.GetEnvironmentVariable("DALRELIO_AR_CERTS")
+        Dim ruta = Path.Combine(If(String.IsNullOrWhiteSpace(carpeta), "/var/lib/dalrelio-ar", carpeta), "server.pfx")
+        If Not File.Exists(ruta) Then Throw New FileNotFoundException("No " & ruta & ": run scripts/ar-hosts.sh first.")
+        Return New X509Certificate2(ruta, "dalrelio", X509KeyStorageFlags.Exportable)
     End Function
 
     Public Sub Iniciar()

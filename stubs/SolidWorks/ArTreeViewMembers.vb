@@ -180,8 +180,9 @@ Namespace SolidWorks.Interop.sldworks
         End Sub
 
         ''' <summary>A PDF with one page per sheet (A3 landscape when the drawing has none): the
-        ''' sheet's frame, each view as a frame at its position with its name and model, and the
-        ''' drawing's title and sheet name.</summary>
+        ''' sheet's frame, each view as a frame at its position with its name and model and the
+        ''' model's edges (ExportARMembers.vb), the drawing's title and sheet name; the document
+        ''' info carries the title.</summary>
         Public Function DrawingPdf() As Byte()
             Const PointsPerMetre As Double = 72 / 0.0254
             Dim sheets = If(Data.Sheets.Count > 0, Data.Sheets, New List(Of SheetData) From {New SheetData With {.Name = "Hoja1", .Width = 0.42, .Height = 0.297}})
@@ -199,12 +200,14 @@ Namespace SolidWorks.Interop.sldworks
                     Dim size = 0.05 * PointsPerMetre * If(v.Scale > 0, v.Scale, 1)
                     content.AppendLine($"0.5 w {number(x - size / 2)} {number(y - size / 2)} {number(size)} {number(size)} re S")
                     content.AppendLine($"BT /F1 9 Tf {number(x - size / 2)} {number(y - size / 2 - 12)} Td {text(v.Name & "  " & Path.GetFileName(v.Model))} Tj ET")
+                    content.Append(ViewGeometry(v, x, y, size))
                 Next
                 objects.Add($"<< /Type /Page /Parent 2 0 R /MediaBox [0 0 {number(w)} {number(h)}] /Resources << /Font << /F1 3 0 R >> >> /Contents {objects.Count + 2} 0 R >>")
                 kids.Add($"{objects.Count} 0 R")
                 objects.Add($"<< /Length {Encoding.GetEncoding(28591).GetByteCount(content.ToString())} >>" & vbLf & "stream" & vbLf & content.ToString() & "endstream")
             Next
             objects(1) = $"<< /Type /Pages /Kids [{String.Join(" ", kids)}] /Count {kids.Count} >>"
+            objects.Add($"<< /Title {text(Title)} /Producer (SolidWorks stand-in) /CreationDate (D:{DateTime.UtcNow:yyyyMMddHHmmss}Z) >>")
 
             Dim latin1 = Encoding.GetEncoding(28591)
             Using output As New MemoryStream()
@@ -223,7 +226,7 @@ Namespace SolidWorks.Interop.sldworks
                 For Each o In offsets
                     write(o.ToString("0000000000") & " 00000 n " & vbLf)
                 Next
-                write($"trailer" & vbLf & $"<< /Size {objects.Count + 1} /Root 1 0 R >>" & vbLf & "startxref" & vbLf & xref & vbLf & "%%EOF" & vbLf)
+                write($"trailer" & vbLf & $"<< /Size {objects.Count + 1} /Root 1 0 R /Info {objects.Count} 0 R >>" & vbLf & "startxref" & vbLf & xref & vbLf & "%%EOF" & vbLf)
                 Return output.ToArray()
             End Using
         End Function
