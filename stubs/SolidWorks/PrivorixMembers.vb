@@ -581,17 +581,19 @@ Namespace SolidWorks.Interop.sldworks
 
         Public Property Transform2 As MathTransform Implements Component2.Transform2
             Get
-                Return TransformObject.FromComponent(If(Data Is Nothing, Nothing, Data.Transform))
+                Dim own = TransformObject.FromComponent(If(Data Is Nothing, Nothing, Data.Transform))
+                Return If(Parent Is Nothing, own, ComponentTransforms.InParent(own, CType(Parent.Transform2, TransformObject)))
             End Get
             Set(value As MathTransform)
                 If Data IsNot Nothing Then Data.Transform = CType(value.ArrayData, Double()).Take(13).ToList()
             End Set
         End Property
 
-        ''' <summary>Collapsed: the assembled transform. Otherwise the transform in the exploded
+        ''' <summary>In the top assembly's space. Collapsed: the assembled transform. Otherwise the transform in the exploded
         ''' view shown, moved by each of its steps that names this component.</summary>
         Public Function GetSpecificTransform(Collapsed As Boolean) As Object Implements Component2.GetSpecificTransform
             Dim transform = TransformObject.FromComponent(If(Data Is Nothing, Nothing, Data.Transform))
+            If Parent IsNot Nothing Then transform = ComponentTransforms.InParent(transform, CType(Parent.GetSpecificTransform(Collapsed), TransformObject))
             If Collapsed OrElse Data Is Nothing Then Return transform
             For Each stepData In Root.ShownExplodedSteps()
                 If stepData.Components.Any(Function(n) String.Equals(n, Name2, StringComparison.OrdinalIgnoreCase)) Then

@@ -94,6 +94,10 @@ Public Class ExportadorARTests
         Dim hash = Path.GetFileNameWithoutExtension(resultado.UrlModelo)
         Dim glb = File.ReadAllBytes(Path.Combine(carpeta, hash & ".glb"))
         Assert.Equal("glTF", Encoding.ASCII.GetString(glb, 0, 4))
+        ' Exploded: the subassembly's screw is placed by the subassembly and moved by the step.
+        Dim gltf = JObject.Parse(Encoding.UTF8.GetString(glb, 20, BitConverter.ToInt32(glb, 12)))
+        Dim tornillo = DirectCast(gltf("nodes"), JArray).Single(Function(n As JToken) CStr(n("name")) = "grupo-1/tornillo-1")
+        Assert.Equal({0.2, 0.0, 0.1}, DirectCast(tornillo("matrix"), JArray).Skip(12).Take(3).Select(Function(v As JToken) Math.Round(CDbl(v), 4)))
         Assert.Contains(hash & ".glb", File.ReadAllText(Path.Combine(carpeta, hash & ".html")))
         Dim meta = JObject.Parse(File.ReadAllText(Path.Combine(carpeta, "meta.json")))
         Assert.Equal("bastidor.pdf", CStr(meta("pdf")))
