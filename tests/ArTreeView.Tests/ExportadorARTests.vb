@@ -23,6 +23,7 @@ Public Class ServidorARPruebas
 
     Public Sub Dispose() Implements IDisposable.Dispose
         _servidor.Detener()
+        Directory.Delete(Almacen, True)
     End Sub
 End Class
 
