@@ -15,7 +15,7 @@ dir="${DALRELIO_AR_CERTS:-/var/lib/dalrelio-ar}"
 mkdir -p "$dir"
 if [ ! -f "$dir/server.pfx" ]; then
   # The CA gets a subject of its own: Mono files trusted CAs by subject hash.
-  openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj "/CN=Dalrelio AR local CA $(hostname) $(date +%s)" \
+  openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj "/CN=Dalrelio AR local CA $(date +%s)-$$" \
     -addext "basicConstraints=critical,CA:TRUE" -addext "keyUsage=critical,keyCertSign,cRLSign" \
     -keyout "$dir/ca.key" -out "$dir/ca.crt" 2>/dev/null
   openssl req -newkey rsa:2048 -nodes -subj "/CN=api.dalrelio.example" \
