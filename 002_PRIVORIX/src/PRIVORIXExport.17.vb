@@ -222,7 +222,9 @@ Partial Public Class PRIVORIXExport
             End If
 
             Dim nodeJson As Dictionary(Of String, Object) = TryCast(nodes(nodeIndex), Dictionary(Of String, Object))
-            If nodeJson Is Nothing Then Continue For
+            ' A subassembly is written as a group without a matrix whose children already carry
+            ' their poses in the top assembly's space, so moving the group would move them twice.
+            If nodeJson Is Nothing OrElse nodeJson.ContainsKey("children") Then Continue For
 
             Dim transformInicial As TransformacionTrs = Nothing
             Dim transformFinal As TransformacionTrs = Nothing

@@ -140,7 +140,47 @@ Public Class ExportTests
         Dim output = gltf("accessors")(CInt(animation("samplers")(1)("output")))
         Assert.Equal(2, CInt(output("count")))
         Assert.Equal("ExplView1", CStr(gltf("extras")("privorixExplodedView")("name")))
+
+        ' A subassembly the view moves: its parts start where the assembled GLB puts them and end
+        ' where the exploded one does, the group itself not moved a second time.
+        Write("soporte.sldasm", "{'components': [{'name': 'eje-1', 'path': '{models}/tornillo.sldprt'}," &
+              " {'name': 'eje-2', 'path': '{models}/tornillo.sldprt', 'transform': [1,0,0, 0,1,0, 0,0,1, 0.05,0,0, 1]}]}")
+        Dim top = Write("top.sldasm", "{'components': [{'name': 'soporte-1', 'path': 'soporte.sldasm', 'transform': [1,0,0, 0,1,0, 0,0,1, 0,0.1,0, 1]}]," &
+                        " 'explodedViews': [{'name': 'V1', 'steps': [{'name': 'P1', 'components': ['soporte-1'], 'translation': [0.1, 0, 0]}]}]}")
+        Dim assembledGlb = exporter.ExportModelToGlb(Open(top), Path.Combine(work, "montado.glb"), False)
+        Dim explodedGlb = exporter.ExportModelToGlbExploded(Open(top), Path.Combine(work, "explosionado.glb"))
+        Dim animatedGlb = exporter.ExportModelToGlbWithExplodedAnimation(Open(top), Path.Combine(work, "animado_sub.glb"))
+        AssertVector({0.05, 0.1, 0}, WorldPosition(assembledGlb, "soporte-1/eje-2", 0))
+        AssertVector(WorldPosition(assembledGlb, "soporte-1/eje-2", 0), WorldPosition(animatedGlb, "soporte-1/eje-2", 0))
+        AssertVector({0.15, 0.1, 0}, WorldPosition(explodedGlb, "soporte-1/eje-2", 0))
+        AssertVector(WorldPosition(explodedGlb, "soporte-1/eje-2", 0), WorldPosition(animatedGlb, "soporte-1/eje-2", 1))
     End Sub
+
+    ''' <summary>Where the node named stands at the animation's first (0) or last (1) keyframe: its
+    ''' own and its ancestors' translations, an animated one read from the BIN chunk.</summary>
+    Private Shared Function WorldPosition(glbPath As String, nodeName As String, keyframe As Integer) As Double()
+        Dim gltf = ReadGlb(glbPath)
+        Dim bytes = File.ReadAllBytes(glbPath)
+        Dim binStart = 28 + BitConverter.ToInt32(bytes, 12)
+        Dim nodes = gltf("nodes").Cast(Of JObject)().ToList()
+        Dim index = nodes.FindIndex(Function(n) CStr(n("name")) = nodeName)
+        Dim position = {0.0, 0.0, 0.0}
+        While index >= 0
+            Dim current = index
+            Dim local = {0.0, 0.0, 0.0}
+            Dim channel = gltf.SelectTokens("animations[*].channels[*]").FirstOrDefault(Function(c) CInt(c("target")("node")) = current AndAlso CStr(c("target")("path")) = "translation")
+            If channel IsNot Nothing Then
+                Dim accessor = gltf("accessors")(CInt(gltf("animations")(0)("samplers")(CInt(channel("sampler")))("output")))
+                Dim offset = binStart + CInt(gltf("bufferViews")(CInt(accessor("bufferView")))("byteOffset")) + 12 * keyframe
+                local = Enumerable.Range(0, 3).Select(Function(i) CDbl(BitConverter.ToSingle(bytes, offset + 4 * i))).ToArray()
+            ElseIf nodes(current)("translation") IsNot Nothing OrElse nodes(current)("matrix") IsNot Nothing Then
+                local = Translation(nodes(current))
+            End If
+            position = Enumerable.Range(0, 3).Select(Function(i) position(i) + local(i)).ToArray()
+            index = nodes.FindIndex(Function(n) n("children") IsNot Nothing AndAlso n("children").Any(Function(c) CInt(c) = current))
+        End While
+        Return position
+    End Function
 
     <Fact>
     Public Sub CompressExistingGlb_MinifiesThenDracoCompressesThroughGltfTransform()
