@@ -7,6 +7,7 @@ bash scripts/install.sh
 dotnet build All.sln -nologo -v q -clp:ErrorsOnly
 runner="$HOME/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
 export MONO_IOMAP=all
+rm -rf TestResults
 mkdir -p TestResults
 results=()
 for dll in tests/*/bin/Debug/net48/*.Tests.dll; do

@@ -1,8 +1,8 @@
 ' Stand-in for the CAD host (SolidWorks): the members 001_ArTreeView calls (F_ExportAR and its
 ' export engine) that PrivorixMembers.vb does not hold, over the JSON model of ModelFile.vb
 ' (format at the top of SldWorks.vb): the host version, preferences, document visibility, the
-' active view's position, property names, and SaveAs, which writes a real file of the asked kind: a PNG preview of the model's triangles, a PDF of a
-' drawing's sheets and views, or a JSON copy of the document.
+' active view's position, property names, and SaveAs, which writes a real file of the asked kind: a
+' PNG preview of the model's triangles or a PDF of a drawing's sheets and views.
 Imports System.Drawing
 Imports System.IO
 Imports System.Text
@@ -80,7 +80,7 @@ Namespace SolidWorks.Interop.sldworks
         End Function
 
         ''' <summary>Writes the document as the extension asks: .png/.jpg/.bmp a preview of the
-        ''' model, .pdf a drawing's sheets, the host's own kinds a JSON copy.</summary>
+        ''' model, .pdf a drawing's sheets; False for any other kind.</summary>
         Public Function WriteAs(name As String, options As Integer) As Boolean
             Try
                 Select Case Path.GetExtension(name).ToLowerInvariant()
@@ -93,8 +93,7 @@ Namespace SolidWorks.Interop.sldworks
                         If DocumentType <> swDocumentTypes_e.swDocDRAWING Then Return False
                         File.WriteAllBytes(name, DrawingPdf())
                     Case Else
-                        If TypeFromPath(name) = swDocumentTypes_e.swDocNONE Then Return False
-                        Data.Save(name)
+                        Return False
                 End Select
                 Return File.Exists(name)
             Catch
@@ -103,7 +102,7 @@ Namespace SolidWorks.Interop.sldworks
         End Function
 
         ''' <summary>Isometric view of every triangle of the part, or of the assembly's unsuppressed
-        ''' components placed by their transforms, each facet shaded by its slope to the light.</summary>
+        ''' components placed by their transforms, filled in one colour.</summary>
         Public Function RenderPreview(width As Integer, height As Integer) As Bitmap
             Dim triangles As New List(Of Double())
             CollectTriangles(Me, New List(Of List(Of Double)), triangles, 0)
@@ -121,20 +120,10 @@ Namespace SolidWorks.Interop.sldworks
                 Dim minY = points.Min(Function(p) p.Y), maxY = points.Max(Function(p) p.Y)
                 Dim scale = 0.9F * Math.Min(width / Math.Max(maxX - minX, 0.000001F), height / Math.Max(maxY - minY, 0.000001F))
                 Dim offsetX = (width - (maxX - minX) * scale) / 2, offsetY = (height - (maxY - minY) * scale) / 2
-                ' Farthest first: the eye looks along (-1, -1, -1).
-                For Each t In triangles.OrderBy(Function(x) x(0) + x(1) + x(2) + x(3) + x(4) + x(5) + x(6) + x(7) + x(8))
-                    Dim nx = (t(4) - t(1)) * (t(8) - t(2)) - (t(5) - t(2)) * (t(7) - t(1))
-                    Dim ny = (t(5) - t(2)) * (t(6) - t(0)) - (t(3) - t(0)) * (t(8) - t(2))
-                    Dim nz = (t(3) - t(0)) * (t(7) - t(1)) - (t(4) - t(1)) * (t(6) - t(0))
-                    Dim length = Math.Sqrt(nx * nx + ny * ny + nz * nz)
-                    ' Light from above and a little to the side, so the faces the eye sees differ.
-                    Dim light = If(length = 0, 0, Math.Abs(0.3 * nx + ny + 0.6 * nz) / (length * Math.Sqrt(1.45)))
-                    Dim shade = CInt(70 + 160 * light)
+                For Each t In triangles
                     Dim corners = {project(t, 0), project(t, 3), project(t, 6)}.
                         Select(Function(p) New PointF(offsetX + (p.X - minX) * scale, offsetY + (p.Y - minY) * scale)).ToArray()
-                    Using brush As New SolidBrush(Color.FromArgb(shade, shade, Math.Min(255, shade + 20)))
-                        g.FillPolygon(brush, corners)
-                    End Using
+                    g.FillPolygon(Brushes.SteelBlue, corners)
                 Next
             End Using
             Return image
@@ -181,9 +170,8 @@ Namespace SolidWorks.Interop.sldworks
         End Sub
 
         ''' <summary>A PDF with one page per sheet (A3 landscape when the drawing has none): the
-        ''' sheet's frame, each view as a frame at its position with its name and model and the
-        ''' model's edges (ExportARMembers.vb), the drawing's title and sheet name; the document
-        ''' info carries the title.</summary>
+        ''' sheet's frame, each view as a frame at its position with its name and model, and the
+        ''' title block; the document info carries the title.</summary>
         Public Function DrawingPdf() As Byte()
             Const PointsPerMetre As Double = 72 / 0.0254
             Dim sheets = If(Data.Sheets.Count > 0, Data.Sheets, New List(Of SheetData) From {New SheetData With {.Name = "Hoja1", .Width = 0.42, .Height = 0.297}})
@@ -195,13 +183,19 @@ Namespace SolidWorks.Interop.sldworks
                 Dim w = If(sheet.Width > 0, sheet.Width, 0.42) * PointsPerMetre, h = If(sheet.Height > 0, sheet.Height, 0.297) * PointsPerMetre
                 Dim content As New StringBuilder()
                 content.AppendLine($"1 w 10 10 {number(w - 20)} {number(h - 20)} re S")
-                content.AppendLine($"BT /F1 12 Tf {number(w - 250)} 20 Td {text(Title & " - " & sheet.Name)} Tj ET")
+                ' The sheet format's title block at the bottom right: a row each for the title, the
+                ' sheet, the paper size and the date.
+                Dim rows = {("TITULO", Title), ("HOJA", $"{sheet.Name}  {sheets.IndexOf(sheet) + 1} / {sheets.Count}"),
+                            ("FORMATO", $"{number(w / PointsPerMetre * 1000)} x {number(h / PointsPerMetre * 1000)} mm"), ("FECHA", $"{DateTime.Now:yyyy-MM-dd}")}
+                For r = 0 To rows.Length - 1
+                    Dim top = 10 + 20 * (rows.Length - r)
+                    content.AppendLine($"0.5 w {number(w - 270)} {top - 20} 260 20 re S BT /F1 6 Tf {number(w - 266)} {top - 7} Td {text(rows(r).Item1)} Tj /F1 10 Tf 60 -9 Td {text(rows(r).Item2)} Tj ET")
+                Next
                 For Each v In sheet.Views
                     Dim x = If(v.Position.Count > 0, v.Position(0), 0.1) * PointsPerMetre, y = If(v.Position.Count > 1, v.Position(1), 0.1) * PointsPerMetre
                     Dim size = 0.05 * PointsPerMetre * If(v.Scale > 0, v.Scale, 1)
                     content.AppendLine($"0.5 w {number(x - size / 2)} {number(y - size / 2)} {number(size)} {number(size)} re S")
                     content.AppendLine($"BT /F1 9 Tf {number(x - size / 2)} {number(y - size / 2 - 12)} Td {text(v.Name & "  " & Path.GetFileName(v.Model))} Tj ET")
-                    content.Append(ViewGeometry(v, x, y, size))
                 Next
                 objects.Add($"<< /Type /Page /Parent 2 0 R /MediaBox [0 0 {number(w)} {number(h)}] /Resources << /Font << /F1 3 0 R >> >> /Contents {objects.Count + 2} 0 R >>")
                 kids.Add($"{objects.Count} 0 R")

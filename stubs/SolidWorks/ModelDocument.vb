@@ -83,10 +83,8 @@ Namespace SolidWorks.Interop.sldworks
         Public ReadOnly Property Data As ModelFile
         Public ReadOnly Property DocumentType As Integer
         Public Property OpenedReadOnly As Boolean
-        ''' <summary>Last named view shown (name, or the view id as text) and whether the view
-        ''' was zoomed to fit since.</summary>
+        ''' <summary>Last named view shown (name, or the view id as text).</summary>
         Public Property CurrentView As String = ""
-        Public Property ZoomedToFit As Boolean
         Private activeConfigurationName As String
         Private ReadOnly configs As New Dictionary(Of ConfigurationData, ModelConfiguration)
         Private ReadOnly configManager As ModelConfigurationManager
@@ -140,11 +138,9 @@ Namespace SolidWorks.Interop.sldworks
 
         Public Sub ShowNamedView2(VName As String, ViewId As Integer) Implements ModelDoc2.ShowNamedView2
             CurrentView = If(String.IsNullOrEmpty(VName), CStr(ViewId), VName)
-            ZoomedToFit = False
         End Sub
 
         Public Sub ViewZoomtofit2() Implements ModelDoc2.ViewZoomtofit2
-            ZoomedToFit = True
         End Sub
 
         Public Function GetActiveConfiguration() As Object Implements ModelDoc2.GetActiveConfiguration, ModelDoc.GetActiveConfiguration

@@ -1,8 +1,7 @@
 ' Stand-in for the CAD host (SolidWorks): the JSON document model. Not the real file format; the
-' stand-in's own plain format, described at the top of SldWorks.vb. Plain public classes read and
-' written with Newtonsoft.Json (property names are matched without regard to case).
+' stand-in's own plain format, described at the top of SldWorks.vb. Plain public classes read
+' with Newtonsoft.Json (property names are matched without regard to case).
 Imports Newtonsoft.Json
-Imports Newtonsoft.Json.Linq
 Imports Newtonsoft.Json.Serialization
 
 Namespace SolidWorks.StandIn
@@ -21,8 +20,6 @@ Namespace SolidWorks.StandIn
         Public Property Sheets As New List(Of SheetData)
         Public Property Features As New List(Of FeatureData)
         Public Property ModelViews As New List(Of String)
-        ''' <summary>Members a later reader adds without a class change land here.</summary>
-        <JsonExtensionData> Public Property Extra As IDictionary(Of String, JToken)
 
         Private Shared ReadOnly Settings As New JsonSerializerSettings With {
             .ContractResolver = New CamelCasePropertyNamesContractResolver(),
@@ -34,10 +31,6 @@ Namespace SolidWorks.StandIn
             If data Is Nothing Then data = New ModelFile()
             Return data
         End Function
-
-        Public Sub Save(path As String)
-            IO.File.WriteAllText(path, JsonConvert.SerializeObject(Me, Settings))
-        End Sub
     End Class
 
     Public Class ConfigurationData
@@ -53,7 +46,6 @@ Namespace SolidWorks.StandIn
         ''' <summary>Material of this configuration when it differs from the file's.</summary>
         Public Property Material As MaterialData
         Public Property DisplayStates As New List(Of String)
-        Public Property ActiveDisplayState As String
     End Class
 
     ''' <summary>A custom property. Names may repeat: the list keeps the file's order.</summary>
@@ -147,7 +139,6 @@ Namespace SolidWorks.StandIn
         Public Property Name As String
         Public Property Type As String = ""
         Public Property Suppressed As Boolean
-        Public Property SubFeatures As New List(Of FeatureData)
     End Class
 
 End Namespace

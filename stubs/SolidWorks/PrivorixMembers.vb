@@ -3,8 +3,9 @@
 ' values, exploded views and their steps, drawing views and features, all computed from the JSON
 ' model (format at the top of SldWorks.vb). Not the real program.
 '   Transforms: ArrayData is the component's 13 numbers (rotation rows = images of the x, y and z
-'   axes, translation, scale) and three zeros. A nested component's transform is relative to its
-'   parent. An exploded view adds the translation of each of its steps naming the component.
+'   axes, translation, scale) and three zeros. A nested component's transform is in the top
+'   assembly's space: its own composed with its parents' (ComponentTransforms). An exploded view
+'   adds the translation of each of its steps naming the component or one of its parents.
 '   Colours: appearance colours in the file are 0xRRGGBB; PrimaryColor hands them out as OLE colours
 '   (0x00BBGGRR). Material values are r, g, b, ambient, diffuse, specular, shininess,
 '   transparency, emission; a whole-model appearance gives the document's r, g, b and transparency.
@@ -265,9 +266,8 @@ Namespace SolidWorks.Interop.sldworks
         Public Sub GraphicsRedraw2() Implements ModelDoc2.GraphicsRedraw2
         End Sub
 
-        ''' <summary>Writes the model under another name (one of the host's own kinds, or a
-        ''' preview image / drawing PDF: WriteAs in ArTreeViewMembers.vb); 0 on success, 1 for a
-        ''' kind this stand-in cannot write.</summary>
+        ''' <summary>Writes a preview image or a drawing's PDF under another name (WriteAs in
+        ''' ArTreeViewMembers.vb); 0 on success, 1 for a kind this stand-in cannot write.</summary>
         Public Function SaveAs3(NewName As String, SaveAsVersion As Integer, Options As Integer) As Integer Implements ModelDoc2.SaveAs3
             Return If(WriteAs(NewName, Options), 0, 1)
         End Function
@@ -1036,7 +1036,6 @@ Namespace SolidWorks.Interop.swconst
 
     Public Enum swInConfigurationOpts_e
         swThisConfiguration = 1
-        swAllConfiguration = 2
     End Enum
 
     Public Enum swMessageBoxIcon_e
@@ -1051,11 +1050,9 @@ Namespace SolidWorks.Interop.swconst
         swMbYesNo = 4
     End Enum
 
-    ''' <summary>The answers SendMsgToUser2 gives; Yes and No are the Visual Basic MsgBox values the
-    ''' parts compare them with (vbYes, vbNo).</summary>
+    ''' <summary>The answers SendMsgToUser2 gives; No is the Visual Basic MsgBox value the parts
+    ''' compare it with (vbNo).</summary>
     Public Enum swMessageBoxResult_e
-        swMbHitOk = 1
-        swMbHitYes = 6
         swMbHitNo = 7
     End Enum
 

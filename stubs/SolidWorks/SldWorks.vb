@@ -27,7 +27,7 @@
 '         "alternateName": "",
 '         "properties": [ {"name": "Descripcion", "type": 30, "value": "Brida DN50"} ],
 '         "material": { ... },                this configuration's material if not the file's
-'         "displayStates": ["Estado1"], "activeDisplayState": "Estado1" } ],
+'         "displayStates": ["Estado1"] } ],
 '     "properties": [ ... ],                  file-level custom properties; names may repeat;
 '                                             a value $PRP:"Other" resolves to Other's value
 '     "material": { "name": "AISI 304", "database": "materiales",
@@ -52,11 +52,9 @@
 '                   "views": [ { "name": "Vista1", "type": 7, "model": "brida.sldprt",
 '                                "configuration": "Default", "position": [0.1, 0.1],
 '                                "scale": 1 } ] } ],
-'     "features": [ { "name": "Saliente-Extruir1", "type": "Extrusion", "suppressed": false,
-'                     "subFeatures": [] } ],
+'     "features": [ { "name": "Saliente-Extruir1", "type": "Extrusion", "suppressed": false } ],
 '     "modelViews": ["*Isometrica"]           named views of the model
 '   }
-' Members this list does not name are kept in ModelFile.Extra and written back on save.
 Imports System.Runtime.InteropServices
 Imports SolidWorks.Interop.swconst
 Imports SolidWorks.StandIn
@@ -99,21 +97,17 @@ Namespace SolidWorks.Interop.sldworks
     Partial Public Class SldWorksClass
         Implements SldWorks
 
-        Private ReadOnly toggles As New Dictionary(Of Integer, Boolean)
         Private ReadOnly documents As New List(Of ModelDocument)
         Private active As ModelDocument
 
         ''' <summary>Every text shown with SendMsgToUser2, in order, so a test or a run can read
         ''' what the user was told.</summary>
         Public ReadOnly Property Messages As New List(Of String)
-        ''' <summary>The answer SendMsgToUser2 gives for the user; set it before the call.</summary>
-        Public Property DefaultAnswer As Integer
 
         Public Property UserControl As Boolean Implements SldWorks.UserControl
         Public Property Visible As Boolean Implements SldWorks.Visible
 
         Public Function SetUserPreferenceToggle(UserPreferenceValue As Integer, OnFlag As Boolean) As Boolean Implements SldWorks.SetUserPreferenceToggle
-            toggles(UserPreferenceValue) = OnFlag
             Return True
         End Function
 
@@ -191,19 +185,12 @@ Namespace SolidWorks.Interop.sldworks
             If active Is doc Then active = documents.LastOrDefault()
         End Sub
 
-        ''' <summary>The host's message box: records the text and returns DefaultAnswer.</summary>
+        ''' <summary>The host's message box: records the text; no user answers it (0).</summary>
         Public Function SendMsgToUser2(Message As String, Icon As Integer, Buttons As Integer) As Integer Implements SldWorks.SendMsgToUser2
             Messages.Add(Message)
             Console.WriteLine("[SolidWorks] " & Message)
-            Return DefaultAnswer
+            Return 0
         End Function
-
-        ''' <summary>Adds a document made in memory (e.g. a new, unsaved one) to the open list and
-        ''' activates it.</summary>
-        Public Sub AddDocument(doc As ModelDocument)
-            If Not documents.Contains(doc) Then documents.Add(doc)
-            active = doc
-        End Sub
 
         Private Function FindDocument(name As String) As ModelDocument
             If String.IsNullOrEmpty(name) Then Return Nothing

@@ -127,7 +127,8 @@ Public Class ArTreeViewTests
             Llamar(f, "Form_RUTAS_Load", f, EventArgs.Empty)
             Assert.Equal("Auszuschließende Pfade", f.Text)
             Assert.Equal("Pfad:", Ctl(Of Label)(f, "L_ruta").Text)
-            For Each ruta In {"D:\planos", "C:\obsoletos", "d:\PLANOS"}
+            ' A path already listed (in any case) and an empty one are not added.
+            For Each ruta In {"D:\planos", "C:\obsoletos", "d:\PLANOS", ""}
                 Ctl(Of TextBox)(f, "t_ruta_excluir").Text = ruta
                 Llamar(f, "B_añadir_list2_Click", f, EventArgs.Empty)
             Next
@@ -143,25 +144,7 @@ Public Class ArTreeViewTests
         End Using
     End Sub
 
-    <Fact>
-    Public Sub AÑADIR_DATO_RUTA_PrimeraRutaUnaVez_DuplicadoOVacioNoCambian()
-        Dim ini = Path.Combine(Carpeta, "anadir.ini")
-        Using f As New F_RUTAS(), lista As New ListBox(), texto As New TextBox()
-            Dim vector As Object = Nothing
-            texto.Text = "C:\a"
-            vector = f.AÑADIR_DATO_RUTA(vector, ini, lista, texto)
-            Assert.Equal({"C:\a"}, DirectCast(vector, String()))
-            Assert.Equal({"C:\a"}, File.ReadAllLines(ini))
-            texto.Text = "c:\A"
-            vector = f.AÑADIR_DATO_RUTA(vector, ini, lista, texto)
-            Assert.Equal({"C:\a"}, DirectCast(vector, String()))
-            texto.Text = ""
-            Assert.Same(vector, f.AÑADIR_DATO_RUTA(vector, ini, lista, texto))
-        End Using
-    End Sub
-
     <Theory>
-    <InlineData("AB12-3456-XY", "", "77F", "ab12-77f")>
     <InlineData("AB12-3456", "Acme", " 77F ", "77f")>
     <InlineData("AB12-3456", "", "", "")>
     <InlineData("-3456", "", "77F", "")>

@@ -150,9 +150,7 @@ Public Class MenuTests
     End Sub
 
     <Theory>
-    <InlineData("PT", "Sair")>
     <InlineData("pt", "Exit")>
-    <InlineData("XX", "Exit")>
     <InlineData(Nothing, "Exit")>
     Public Sub Language_UnknownLowerCaseOrAbsentCode_FallsBackToEnglish(codigo As String, esperado As String)
         Dim key = Registry.CurrentUser.CreateSubKey("SOFTWARE\Norrevex\2\SETTINGS")

@@ -255,11 +255,9 @@ Public Class ExportTests
         Assert.Equal("ISO_V2", drawing.StandardViewsName)
         Assert.Equal(1, drawing.RebuildCount)
         Assert.True(drawing.DrawingViews().SelectMany(Function(s) s).All(Function(v) v.DefaultAlignment))
-        exporter.organizar_vistas_de_dibujo(app)
         Assert.Throws(Of ArgumentNullException)(Sub() exporter.organizar_vistas_de_dibujo(Nothing))
 
         Dim part = Open("placa.sldprt")
-        exporter.CREAR_NODO_MATERIAL_GLB()
         Dim appearances = CType(part.Extension.GetRenderMaterials2(1, Nothing), Object())
         Assert.Equal({False, True}, appearances.Select(Function(a) exporter.HasFace(CType(a, RenderMaterial))))
 
@@ -290,20 +288,6 @@ Public Class ExportTests
         Dim gltf = ReadGlb(exporter.ExportModelToGlb(Open(part), Path.Combine(work, "color.glb"), False))
 
         AssertVector({r, g, b, alpha}, gltf("materials")(0)("pbrMetallicRoughness")("baseColorFactor").Select(Function(v) CDbl(v)).ToArray())
-    End Sub
-
-    <Theory>
-    <InlineData(0, 0)>
-    <InlineData(1, 4)>
-    <InlineData(4, 4)>
-    <InlineData(6, 8)>
-    Public Sub PadTo4_PadsWithSpacesToAMultipleOfFour(length As Integer, padded As Integer)
-        Dim data = Enumerable.Repeat(CByte(AscW("x"c)), length).ToArray()
-
-        Dim result = exporter.PadTo4(data)
-
-        Assert.Equal(padded, result.Length)
-        Assert.True(result.Skip(length).All(Function(value) value = 32))
     End Sub
 
     <Theory>

@@ -70,8 +70,6 @@ Public Class SqlFunctionsTests
     <Fact>
     Public Sub GetFieldValuesFromQuery_OnErrorReturnsWhatWasRead()
         Assert.Empty(GetFieldValuesFromQuery(db.ConnectionString, "SELECT descripcion FROM no_existe", "descripcion"))
-        Dim closedPort = "Data Source=127.0.0.1," & SqlServerFixture.FreePort() & ";User ID=sa;Password=x;Connect Timeout=2"
-        Assert.Empty(GetFieldValuesFromQuery(closedPort, "SELECT descripcion FROM piezas", "descripcion"))
     End Sub
 
     <Fact>

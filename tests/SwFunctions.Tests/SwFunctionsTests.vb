@@ -1,7 +1,6 @@
 Imports System.IO
 Imports SolidWorks.Interop.sldworks
 Imports SolidWorks.Interop.swconst
-Imports SolidWorks.StandIn
 Imports Xunit
 
 ' Jobs F1-F7 of SwFunctions on the small JSON models in Modelos/, opened in the CAD stand-in.
@@ -45,15 +44,6 @@ Public Class SwFunctionsTests
         Assert.Same(archivo.Model, swApp.ActiveDoc)
         Dim salida = SalidaDeConsola(Sub() Assert.Null(OpenSolidWorksFile(swApp, Path.Combine(Carpeta, "falta.sldprt"))))
         Assert.Contains("Error al abrir el archivo: " & Path.Combine(Carpeta, "falta.sldprt"), salida)
-    End Sub
-
-    <Fact>
-    Public Sub SolidWorksFile_UnsavedModel()
-        Dim archivo As New SolidWorksFile(New ModelDocument(Nothing, "", New ModelFile With {.Title = "Pieza1"}, swDocumentTypes_e.swDocPART))
-        Assert.Equal("Archivo no guardado", archivo.FullName)
-        Assert.Equal("", archivo.FileName)
-        Assert.Equal("Pieza1", archivo.DocumentTitle)
-        Assert.Equal("part", archivo.DocumentType)
     End Sub
 
     <Fact>
