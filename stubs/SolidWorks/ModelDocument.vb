@@ -90,13 +90,12 @@ Namespace SolidWorks.Interop.sldworks
         Private ReadOnly configManager As ModelConfigurationManager
         Private ReadOnly docExtension As ModelDocumentExtension
 
-        ''' <summary>A document over data; its type comes from the path's extension, or from
-        ''' type when the path is "" (a new, unsaved document).</summary>
-        Public Sub New(app As SldWorksClass, path As String, data As ModelFile, Optional type As Integer = 0)
+        ''' <summary>A document over data; its type comes from the path's extension.</summary>
+        Public Sub New(app As SldWorksClass, path As String, data As ModelFile)
             Me.Application = app
             Me.PathName = If(path, "")
             Me.Data = If(data, New ModelFile())
-            Me.DocumentType = If(Me.PathName <> "", TypeFromPath(Me.PathName), type)
+            Me.DocumentType = TypeFromPath(Me.PathName)
             If Me.Data.Configurations.Count = 0 Then Me.Data.Configurations.Add(New ConfigurationData With {.Name = "Default"})
             activeConfigurationName = If(FindConfiguration(Me.Data.ActiveConfiguration)?.Name, Me.Data.Configurations(0).Name)
             configManager = New ModelConfigurationManager(Me)

@@ -23,8 +23,7 @@ Namespace SolidWorks.StandIn
 
         Private Shared ReadOnly Settings As New JsonSerializerSettings With {
             .ContractResolver = New CamelCasePropertyNamesContractResolver(),
-            .NullValueHandling = NullValueHandling.Ignore,
-            .Formatting = Formatting.Indented}
+            .NullValueHandling = NullValueHandling.Ignore}
 
         Public Shared Function Load(path As String) As ModelFile
             Dim data = JsonConvert.DeserializeObject(Of ModelFile)(IO.File.ReadAllText(path), Settings)
