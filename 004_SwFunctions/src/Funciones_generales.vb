@@ -124,9 +124,10 @@ Public Module Funciones_generales
             Dim nErrores As Integer = 0
 
             Try
-                ' If activation fails, the local catch absorbs it and the open continues.
-                swModel = swApp.ActivateDoc2(filePath, False, nErrores)
-                If swModel Is Nothing Then
+                ' If activation fails, the local catch absorbs it and the open continues with the
+                ' opened model.
+                Dim swActivado As ModelDoc2 = swApp.ActivateDoc2(filePath, False, nErrores)
+                If swActivado Is Nothing Then
                     Throw New InvalidOperationException($"No se pudo activar el documento: {filePath}")
                 End If
             Catch ex As Exception

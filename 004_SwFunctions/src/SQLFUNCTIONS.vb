@@ -47,7 +47,8 @@ Public Module SQLFUNCTIONS
                 devolverVar = sqlCmd.ExecuteScalar
             End Using
         Catch ex As Exception
-            devolverVar = 0
+            ' Nothing, as when no row matches, so an error or a NULL is not taken for a value.
+            devolverVar = Nothing
         End Try
         Return devolverVar
     End Function

@@ -80,8 +80,9 @@ Public Class SqlFunctionsTests
     End Sub
 
     <Fact>
-    Public Sub Buscar_unico_valor_sql_OnErrorReturnsZero()
-        Assert.Equal("0", Buscar_unico_valor_sql(db.ConnectionString, "no_existe", "descripcion", "codigo", "P-1"))
+    Public Sub Buscar_unico_valor_sql_OnErrorOrNullReturnsNothing()
+        Assert.Null(Buscar_unico_valor_sql(db.ConnectionString, "no_existe", "descripcion", "codigo", "P-1"))
+        Assert.Null(Buscar_unico_valor_sql(db.ConnectionString, "piezas", "descripcion", "codigo", "P-2"))
     End Sub
 
 End Class
