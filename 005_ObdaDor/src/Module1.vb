@@ -157,6 +157,8 @@ Module Module1
                     ' meanwhile.
                     proc.WaitForExit()
                 Catch ex As Exception
+                Finally
+                    proc.Dispose()
                 End Try
             Next
 
@@ -237,7 +239,7 @@ Module Module1
         End Try
 
         Try
-            Process.Start("explorer.exe")
+            Process.Start("explorer.exe")?.Dispose()
         Catch ex As Exception
         End Try
     End Sub
@@ -252,7 +254,7 @@ Module Module1
             If versiones.Count = 0 Then
                 Dim rutaSolidWorks As String = "C:\Program Files\Dassault Systemes\SOLIDWORKS 3DEXPERIENCE\SOLIDWORKS\sldworks.exe"
                 If File.Exists(rutaSolidWorks) Then
-                    Process.Start(rutaSolidWorks)
+                    Process.Start(rutaSolidWorks)?.Dispose()
                 Else
                     Dim solidworksNotFoundMessage As String = MensajePorIdioma(
                         "No se pudo encontrar la instalación de SolidWorks.",
@@ -266,7 +268,7 @@ Module Module1
                 End If
             ElseIf versiones.Count = 1 Then
                 ' Si solo hay una versión, iniciarla directamente
-                Process.Start(versiones.Values.First())
+                Process.Start(versiones.Values.First())?.Dispose()
             Else
                 ' Mostrar el formulario para seleccionar la versión
                 Dim version As String = MostrarSeleccionDeVersion(versiones)
@@ -276,7 +278,7 @@ Module Module1
                     ' Launch errors for the chosen version are ignored, so no message is shown for
                     ' them.
                     Try
-                        Process.Start(version)
+                        Process.Start(version)?.Dispose()
                     Catch ex As Exception
 
                     End Try
@@ -461,14 +463,16 @@ Module Module1
         ' Establecer el botón Aceptar como el valor predeterminado
         seleccionVersionForm.AcceptButton = aceptarBoton
 
-        ' Mostrar el formulario
-        If seleccionVersionForm.ShowDialog() = DialogResult.OK Then
-            ' Si se presionó OK, obtener el valor seleccionado
-            Return CType(versionComboBox.SelectedItem, KeyValuePair(Of String, String)).Value
-        Else
-            ' An empty result tells the caller to start nothing.
-            Return String.Empty
-        End If
+        ' Mostrar el formulario (y liberarlo al cerrarse)
+        Using seleccionVersionForm
+            If seleccionVersionForm.ShowDialog() = DialogResult.OK Then
+                ' Si se presionó OK, obtener el valor seleccionado
+                Return CType(versionComboBox.SelectedItem, KeyValuePair(Of String, String)).Value
+            Else
+                ' An empty result tells the caller to start nothing.
+                Return String.Empty
+            End If
+        End Using
     End Function
 
     Private Sub ExitItem_Click(sender As Object, e As EventArgs)

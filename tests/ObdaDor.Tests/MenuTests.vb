@@ -82,10 +82,11 @@ Public Class MenuTests
 
         ' The dialog is modal: a timer in its message loop reads the list, picks 2023 and accepts.
         Dim listadas As New List(Of String)
+        Dim dialogo As Form = Nothing
         Dim reloj As New Timer With {.Interval = 200}
         AddHandler reloj.Tick,
             Sub(sender, e)
-                Dim dialogo = Application.OpenForms.OfType(Of Form)().FirstOrDefault(Function(f) f.Controls.OfType(Of ComboBox)().Any())
+                dialogo = Application.OpenForms.OfType(Of Form)().FirstOrDefault(Function(f) f.Controls.OfType(Of ComboBox)().Any())
                 If dialogo Is Nothing Then Return
                 reloj.Stop()
                 Dim lista = dialogo.Controls.OfType(Of ComboBox)().Single()
@@ -101,6 +102,7 @@ Public Class MenuTests
 
             Assert.True(anterior.HasExited)
             Assert.Equal({"2024", "2023"}, listadas)
+            Assert.True(dialogo.IsDisposed)
             Assert.Equal(Path.Combine(carpeta, "2023", "SOLIDWORKS", "SLDWORKS.exe"), nuevo.MainModule.FileName)
         Finally
             reloj.Dispose()
