@@ -412,7 +412,8 @@ Partial Public Class PRIVORIXExport
         End Try
 
         ' One list is shared by all three attempts. Each later attempt is only reached when the
-        ' earlier ones returned no bodies or threw.
+        ' earlier ones returned no bodies or threw, and starts from an empty list, so bodies an
+        ' attempt added before it threw are not exported twice.
         Dim collectedBodies As New List(Of Body2)()
 
         Try
@@ -433,6 +434,7 @@ Partial Public Class PRIVORIXExport
         End Try
 
         Try
+            collectedBodies.Clear()
             AppendBodies(collectedBodies, swComp.GetBodies2(CInt(swSolidBodyType_e.swSolidBody)))
             AppendBodies(collectedBodies, swComp.GetBodies2(CInt(swSolidBodyType_e.swSheetBody)))
 
@@ -445,6 +447,7 @@ Partial Public Class PRIVORIXExport
         End Try
 
         Try
+            collectedBodies.Clear()
             Dim swPart As PartDoc = CType(swCompModel, PartDoc)
             ' This reads the bodies from the part document rather than from the component. False
             ' includes hidden bodies too.

@@ -268,6 +268,9 @@ Partial Public Class PRIVORIXExport
                     texcoordsList.AddRange(texCoordBytes)
                 End If
                 indicesList.AddRange(indexBytes)
+                ' A 16-bit list with an odd count is padded, so the next list (32-bit ones too)
+                ' starts on a 4-byte boundary.
+                PadByteListTo4(indicesList, 0)
 
                 ' These offsets are relative to each section's own list, not to the final buffer.
                 ' The section start offsets computed below are passed separately. The texcoord
@@ -278,7 +281,7 @@ Partial Public Class PRIVORIXExport
                 If hasTexcoords Then
                     currentTexcoordOffset += texCoordBytes.Length
                 End If
-                currentIndexOffset += indexBytes.Length
+                currentIndexOffset = indicesList.Count
             Next
 
             ' Primitives without vertices or indices and components left with no primitives are

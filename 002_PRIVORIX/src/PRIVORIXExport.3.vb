@@ -116,7 +116,7 @@ Partial Public Class PRIVORIXExport
                     swRenderMaterial.GetMaterialIds(ID1, ID2)
                 Catch ex As Exception
                 End Try
-                Dim textureFileName As String = swRenderMaterial.TextureFilename
+                Dim textureFileName As String = swRenderMaterial?.TextureFilename
                 If Not swRenderMaterial Is Nothing Then
                     Try
                         Dim metallicAmplitude As Double = swRenderMaterial.MetallicAmplitude
@@ -172,12 +172,13 @@ Partial Public Class PRIVORIXExport
                 If materialProperties IsNot Nothing Then
                     Dim props As Double() = DirectCast(materialProperties, Double())
                     If props.Length >= 6 Then
-                        nombreMaterial = props(0).ToString()
-                        ' Divides entries 3 to 5 by 255. For example, 255 gives 1.0 and 51 gives
-                        ' 0.2. This overrides the RGB taken from the appearance loop.
-                        currentR = props(3) / 255.0
-                        currentG = props(4) / 255.0
-                        currentB = props(5) / 255.0
+                        nombreMaterial = swpart.GetMaterialPropertyName2(configName, Nothing)
+                        ' Entries 0 to 2 are the material's RGB, as in the appearance loop; 3 to 5
+                        ' are ambient, diffuse and specular. This overrides the RGB taken from the
+                        ' appearance loop.
+                        currentR = props(0)
+                        currentG = props(1)
+                        currentB = props(2)
                         hasMaterialProperties = True
                         ' Obtener valores realistas basados en el tipo de material
                         If nombreMaterial.ToLower.Contains("metal") OrElse nombreMaterial.ToLower.Contains("steel") OrElse nombreMaterial.ToLower.Contains("alum") Then
@@ -352,6 +353,7 @@ Partial Public Class PRIVORIXExport
             saveResult = swmodel.SaveAs3(igsPathName, swSaveAsVersion_e.swSaveAsCurrentVersion, swSaveAsOptions_e.swSaveAsOptions_Copy)
         Catch ex As Exception
             respuesta = swApp.SendMsgToUser2($"{igsPathName}", swMessageBoxIcon_e.swMbInformation, swMessageBoxBtn_e.swMbOk)
+            saveResult = swFileSaveError_e.swGenericSaveError
         End Try
 
         ' Verificar el resultado de la exportación
@@ -371,12 +373,12 @@ Partial Public Class PRIVORIXExport
 
 
         'Ha habido que añadirlo porque el worker no funcionaba por no saber porque no abre el ficehro
-        fullname = "D:\Proyectos\Configurador\Ofertas_Web\2025\OF000001\Cad\Plano_ejemplo.SLDDRW"
+        If String.IsNullOrEmpty(fullname) Then fullname = "D:\Proyectos\Configurador\Ofertas_Web\2025\OF000001\Cad\Plano_ejemplo.SLDDRW"
 
         If swmodel Is Nothing Then
             Dim swFile As SolidWorksFile
             swFile = OpenSolidWorksFile(swApp, fullname, True, "")
-            swmodel = swFile.Model
+            swmodel = swFile?.Model
         End If
         Try
             Debug.Print(swmodel.GetPathName())
@@ -510,14 +512,14 @@ Partial Public Class PRIVORIXExport
         Try
             swApp.Visible = True
         Catch ex As Exception
-            StartSolidWorks("2023")
+            swApp = StartSolidWorks("2023")
         End Try
 
         swmodel = swApp.ActiveDoc
         If swmodel Is Nothing Then
             Dim swFile As SolidWorksFile
             swFile = OpenSolidWorksFile(swApp, fullname, True, "")
-            swmodel = swFile.Model
+            swmodel = swFile?.Model
         End If
 
     End Sub

@@ -28,7 +28,7 @@ Partial Public Class PRIVORIXExport
             swApp.Visible = True
         Catch ex As Exception
             ' Si falla, intentar iniciar SolidWorks
-            StartSolidWorks("2023")
+            swApp = StartSolidWorks("2023")
         End Try
 
         Try
@@ -50,11 +50,12 @@ Partial Public Class PRIVORIXExport
 
             Dim errorActivate As Integer = 0
             Try
-                swModel = CType(swApp.ActivateDoc2(filePath, False, errorActivate), ModelDoc2)
-                If swModel Is Nothing Then
+                Dim swActivado As ModelDoc2 = CType(swApp.ActivateDoc2(filePath, False, errorActivate), ModelDoc2)
+                If swActivado Is Nothing Then
                     Throw New InvalidOperationException($"No se pudo activar el documento: {filePath}")
                 End If
             Catch ex As Exception
+                ' The document is open all the same: the opened model is returned.
             End Try
 
             Return New SolidWorksFile(swModel)

@@ -108,8 +108,11 @@ Partial Public Class PRIVORIXExport
             ' StandardOutput or StandardError without redirection throws, and the outer Catch then
             ' reports it.
             Using toolProcess As Process = Process.Start(startInfo)
+                ' The error stream is read alongside the output, so a tool that fills its pipe
+                ' does not block while the output is read to the end.
+                Dim stdErrorTask As Threading.Tasks.Task(Of String) = toolProcess.StandardError.ReadToEndAsync()
                 Dim stdOutput As String = toolProcess.StandardOutput.ReadToEnd()
-                Dim stdError As String = toolProcess.StandardError.ReadToEnd()
+                Dim stdError As String = stdErrorTask.Result
                 toolProcess.WaitForExit()
 
                 If toolProcess.ExitCode <> 0 Then
@@ -181,8 +184,9 @@ Partial Public Class PRIVORIXExport
                 $"copy ""{glbPath}"" ""{tempOutputPath}""")
 
             Using toolProcess As Process = Process.Start(startInfo)
+                Dim stdErrorTask As Threading.Tasks.Task(Of String) = toolProcess.StandardError.ReadToEndAsync()
                 Dim stdOutput As String = toolProcess.StandardOutput.ReadToEnd()
-                Dim stdError As String = toolProcess.StandardError.ReadToEnd()
+                Dim stdError As String = stdErrorTask.Result
                 toolProcess.WaitForExit()
 
                 If toolProcess.ExitCode <> 0 Then

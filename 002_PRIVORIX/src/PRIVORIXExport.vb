@@ -164,7 +164,14 @@ Partial Public Class PRIVORIXExport
         Dim workPath As String = Path.Combine(Path.GetTempPath(), "privorix_glb_work_" & Guid.NewGuid().ToString("N") & ".glb")
         File.Copy(inputInfo.FullName, workPath, True)
         Dim originalSize As Long = inputInfo.Length
-        Dim jsonMinified As Boolean = MinifyGlbJsonChunk(workPath)
+        Dim jsonMinified As Boolean
+        Try
+            jsonMinified = MinifyGlbJsonChunk(workPath)
+        Catch
+            ' An invalid GLB leaves no work copy behind.
+            File.Delete(workPath)
+            Throw
+        End Try
         If jsonMinified Then LastGlbWasNormalized = True
         NormalizeGlbWithGltfTransform(workPath)
         Dim dracoApplied As Boolean = CompressGlbWithDraco(workPath)

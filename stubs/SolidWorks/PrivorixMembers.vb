@@ -1066,4 +1066,8 @@ Namespace SolidWorks.Interop.swconst
         swSaveAsOptions_Copy = 2
     End Enum
 
+    Public Enum swFileSaveError_e
+        swGenericSaveError = 1
+    End Enum
+
 End Namespace

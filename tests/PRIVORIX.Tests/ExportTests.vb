@@ -207,6 +207,15 @@ Public Class ExportTests
         Assert.Contains("KHR_draco_mesh_compression", compressed("extensionsUsed").Select(Function(e) CStr(e)))
         Assert.Equal(5, compressed("nodes").Count())
 
+        ' A tool that writes more to its error stream than a pipe holds, then copies its input.
+        Dim ruidoso = Path.Combine(work, "ruidoso.sh")
+        File.WriteAllText(ruidoso, "#!/bin/sh" & vbLf & "head -c 200000 /dev/zero | tr '\0' . >&2" & vbLf & "cp ""$2"" ""$3""" & vbLf)
+        Process.Start("chmod", "+x " & ruidoso).WaitForExit()
+        Environment.SetEnvironmentVariable("PLOTT3D_DRACO_CLI", ruidoso)
+        Dim compresion = Task.Run(Function() exporter.CompressExistingGlb(glb, Path.Combine(work, "ruidoso.glb"), False))
+        Assert.True(compresion.Wait(TimeSpan.FromSeconds(60)))
+        Assert.Contains("no mejoro", exporter.LastCompressionStatusMessage)
+
         File.WriteAllText(Path.Combine(work, "modelo.txt"), "glTF")
         Assert.Throws(Of ArgumentException)(Function() exporter.CompressExistingGlb(Path.Combine(work, "modelo.txt"), "", False))
         Assert.Throws(Of FileNotFoundException)(Function() exporter.CompressExistingGlb(Path.Combine(work, "falta.glb"), "", False))
@@ -256,14 +265,50 @@ Public Class ExportTests
         Assert.Equal(1, drawing.RebuildCount)
         Assert.True(drawing.DrawingViews().SelectMany(Function(s) s).All(Function(v) v.DefaultAlignment))
         Assert.Throws(Of ArgumentNullException)(Sub() exporter.organizar_vistas_de_dibujo(Nothing))
+        ' Without a model, a drawing file that does not open is told as no document.
+        exporter.VIEWNAMECHANGE_GALVOTO(Nothing)
+        Assert.Equal({"No existe documento activo."}, app.Messages)
 
         Dim part = Open("placa.sldprt")
         Dim appearances = CType(part.Extension.GetRenderMaterials2(1, Nothing), Object())
         Assert.Equal({False, True}, appearances.Select(Function(a) exporter.HasFace(CType(a, RenderMaterial))))
+        ' The material node reads its findings out to the debug output: last, the body's material
+        ' name and its RGB (the whole-model appearance's colour here).
+        Dim salida As New StringWriter()
+        Dim oyente As New TextWriterTraceListener(salida)
+        Debug.Listeners.Add(oyente)
+        Try
+            exporter.CREAR_NODO_MATERIAL_GLB()
+        Finally
+            Debug.Listeners.Remove(oyente)
+        End Try
+        Dim lineas = salida.ToString().Split({vbLf, vbCr}, StringSplitOptions.RemoveEmptyEntries)
+        Assert.Equal("Material encontrado: AISI 304", lineas.Last(Function(l) l.StartsWith("Material encontrado")))
+        AssertVector({&H20 / 255.0, &H50 / 255.0, &HC0 / 255.0}, lineas.Last(Function(l) l.StartsWith("RGB: ")).Substring(5).Split(","c).Select(Function(v) CDbl(v)).ToArray())
 
         Assert.Equal("", exporter.Execute(""))
         Assert.Null(exporter.swApp)
         Assert.Contains("PRIVORIXExport.swApp == null", exporter.Execute(""))
+    End Sub
+
+    <Fact>
+    Public Sub ExportModelToGlb_32BitIndicesAfterAnOdd16BitListStartOn4Bytes()
+        ' One triangle (3 16-bit indices, 6 bytes), then a part of 21846 separate triangles
+        ' (65538 vertices, so 32-bit indices).
+        Write("chico.sldprt", "{'bodies': [{'name': 'B', 'faces': [{'name': 'F', 'triangles': [0,0,0, 1,0,0, 0,1,0]}]}]}")
+        Dim triangulos As New StringBuilder()
+        For k = 0 To 21845
+            Dim x = (k * 0.001).ToString(Globalization.CultureInfo.InvariantCulture)
+            triangulos.Append(If(k = 0, "", ",")).Append($"{x},0,0, {x},0.001,0, {x},0,0.001")
+        Next
+        Write("grande.sldprt", "{'bodies': [{'name': 'B', 'faces': [{'name': 'F', 'triangles': [" & triangulos.ToString() & "]}]}]}")
+        Dim assembly = Write("mezcla.sldasm", "{'components': [{'name': 'chico-1', 'path': 'chico.sldprt'}, {'name': 'grande-1', 'path': 'grande.sldprt'}]}")
+
+        Dim gltf = ReadGlb(exporter.ExportModelToGlb(Open(assembly), Path.Combine(work, "mezcla.glb"), False))
+
+        Dim indices = gltf("meshes").Select(Function(m) gltf("accessors")(CInt(m("primitives")(0)("indices"))))
+        Assert.Equal({5123, 5125}, indices.Select(Function(a) CInt(a("componentType"))))
+        Assert.All(indices, Sub(a) Assert.Equal(0, (CInt(gltf("bufferViews")(CInt(a("bufferView")))("byteOffset")) + CInt(a("byteOffset"))) Mod 4))
     End Sub
 
     <Fact>
@@ -305,9 +350,11 @@ Public Class ExportTests
         bytes.AddRange(Encoding.ASCII.GetBytes("{}      "))
         Dim glb = Path.Combine(work, "malo.glb")
         File.WriteAllBytes(glb, bytes.ToArray())
+        Dim copiasDeTrabajo = Directory.GetFiles(Path.GetTempPath(), "privorix_glb_work_*").Length
 
         Assert.Throws(Of InvalidDataException)(Function() exporter.CompressExistingGlb(glb, "", False))
         Assert.False(File.Exists(Path.Combine(work, "malo_comprimido.glb")))
+        Assert.Equal(copiasDeTrabajo, Directory.GetFiles(Path.GetTempPath(), "privorix_glb_work_*").Length)
     End Sub
 
 End Class
