@@ -74,8 +74,7 @@ Public Module Traducir
                 ' Fields with no entry keep their current value, so a partial file leaves those
                 ' messages unchanged.
                 If messageTranslations.ContainsKey(fieldName) Then
-                    Dim constField = messageType.GetField(field.Name, BindingFlags.Static Or BindingFlags.Public Or BindingFlags.FlattenHierarchy)
-                    constField.SetValue(Nothing, messageTranslations(fieldName))
+                    field.SetValue(Nothing, messageTranslations(fieldName))
                 End If
             End If
         Next
@@ -177,13 +176,12 @@ Public Module Traducir
         For Each field In fields
             ' The messages are public String variables, not constants.
             If Not field.IsInitOnly AndAlso field.FieldType Is GetType(String) Then
-                Dim constantName As String = field.Name
+                Dim fieldName As String = field.Name
 
                 ' Verificar si existe una traducción para el valor actual de la constante
-                If translations.ContainsKey(constantName) Then
+                If translations.ContainsKey(fieldName) Then
                     ' Establecer nuevo valor para la constante
-                    Dim constField As FieldInfo = messageType.GetField(field.Name, BindingFlags.Static Or BindingFlags.Public Or BindingFlags.FlattenHierarchy)
-                    constField.SetValue(Nothing, translations(constantName))
+                    field.SetValue(Nothing, translations(fieldName))
                 End If
             End If
         Next
