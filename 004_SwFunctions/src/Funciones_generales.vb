@@ -147,9 +147,8 @@ Public Module Funciones_generales
             If ajustarVista Then
                 Try
                     Dim vistas = swModel.GetModelViewNames()
-                    ' 1 and 2 are the part and assembly values of swDocumentTypes_e. Drawings only
-                    ' get zoom-to-fit.
-                    If tipo_doc = 1 Or tipo_doc = 2 Then
+                    ' Drawings only get zoom-to-fit.
+                    If tipo_doc = swDocPART Or tipo_doc = swDocASSEMBLY Then
                         Try
                             ' Mostrar la vista isométrica
                             swModel.ShowNamedView2("", 7)
@@ -192,7 +191,7 @@ Public Module Funciones_generales
         ' Uses the module-level swApp, not a parameter, to show the message. Like the es_* checks,
         ' it has no As clause, so the Boolean is returned as Object.
         If swmodel Is Nothing Then
-            respuesta = swApp.SendMsgToUser2("NO EXISTE DOCUMENTO ACTIVO.", 3, 2)
+            respuesta = swApp.SendMsgToUser2("NO EXISTE DOCUMENTO ACTIVO.", swMessageBoxIcon_e.swMbQuestion, swMessageBoxBtn_e.swMbOk)
             Return False
         Else
             Return True
@@ -208,7 +207,7 @@ Public Module Funciones_generales
         ' swmodel throws NullReferenceException. On rejection the user sees a message and False is
         ' returned.
         If swmodel.GetType = swDocDRAWING Or swmodel.GetType = swDocASSEMBLY Then
-            respuesta = swApp.SendMsgToUser2("ESTA FUNCIÓN SÓLO ES APLICABLE A PIEZAS", 3, 2)
+            respuesta = swApp.SendMsgToUser2("ESTA FUNCIÓN SÓLO ES APLICABLE A PIEZAS", swMessageBoxIcon_e.swMbQuestion, swMessageBoxBtn_e.swMbOk)
             Return False
         Else
             Return True
@@ -221,7 +220,7 @@ Public Module Funciones_generales
     ''' <returns>Verdadero si el modelo es un ensamblaje, falso en caso contrario.</returns>
     Public Function es_ensamblaje(swmodel As ModelDoc2)
         If swmodel.GetType = swDocDRAWING Or swmodel.GetType = swDocPART Then
-            respuesta = swApp.SendMsgToUser2("ESTA FUNCIÓN SÓLO ES APLICABLE A ENSAMBLAJES", 3, 2)
+            respuesta = swApp.SendMsgToUser2("ESTA FUNCIÓN SÓLO ES APLICABLE A ENSAMBLAJES", swMessageBoxIcon_e.swMbQuestion, swMessageBoxBtn_e.swMbOk)
             Return False
         Else
             Return True
@@ -235,7 +234,7 @@ Public Module Funciones_generales
     Public Function es_pieza_ensamblaje(swmodel As ModelDoc2)
         ' Only drawings are rejected, so parts, assemblies and any other type pass.
         If swmodel.GetType = swDocDRAWING Then
-            respuesta = swApp.SendMsgToUser2("ESTA FUNCIÓN SÓLO ES APLICABLE A PIEZAS Y ENSAMBLAJES", 3, 2)
+            respuesta = swApp.SendMsgToUser2("ESTA FUNCIÓN SÓLO ES APLICABLE A PIEZAS Y ENSAMBLAJES", swMessageBoxIcon_e.swMbQuestion, swMessageBoxBtn_e.swMbOk)
             Return False
         Else
             Return True
@@ -248,7 +247,7 @@ Public Module Funciones_generales
     ''' <returns>Verdadero si el modelo es una pieza o un plano, falso en caso contrario.</returns>
     Public Function es_pieza_plano(swmodel As ModelDoc2)
         If swmodel.GetType = swDocASSEMBLY Then
-            respuesta = swApp.SendMsgToUser2("ESTA FUNCIÓN SÓLO ES APLICABLE A PIEZAS Y PLANOS", 3, 2)
+            respuesta = swApp.SendMsgToUser2("ESTA FUNCIÓN SÓLO ES APLICABLE A PIEZAS Y PLANOS", swMessageBoxIcon_e.swMbQuestion, swMessageBoxBtn_e.swMbOk)
             Return False
         Else
             Return True
@@ -261,7 +260,7 @@ Public Module Funciones_generales
     ''' <returns>Verdadero si el modelo es un ensamblaje o un plano, falso en caso contrario.</returns>
     Public Function es_ensamblaje_plano(swmodel As ModelDoc2)
         If swmodel.GetType = swDocPART Then
-            respuesta = swApp.SendMsgToUser2("ESTA FUNCIÓN SÓLO ES APLICABLE A PLANOS Y ENSAMBLAJES", 3, 2)
+            respuesta = swApp.SendMsgToUser2("ESTA FUNCIÓN SÓLO ES APLICABLE A PLANOS Y ENSAMBLAJES", swMessageBoxIcon_e.swMbQuestion, swMessageBoxBtn_e.swMbOk)
             Return False
         Else
             Return True
@@ -274,7 +273,7 @@ Public Module Funciones_generales
     ''' <returns>Verdadero si el modelo es un plano, falso en caso contrario.</returns>
     Public Function es_plano(swmodel As ModelDoc2)
         If swmodel.GetType = swDocPART Or swmodel.GetType = swDocASSEMBLY Then
-            respuesta = swApp.SendMsgToUser2("ESTA FUNCIÓN SÓLO ES APLICABLE A PLANOS", 3, 2)
+            respuesta = swApp.SendMsgToUser2("ESTA FUNCIÓN SÓLO ES APLICABLE A PLANOS", swMessageBoxIcon_e.swMbQuestion, swMessageBoxBtn_e.swMbOk)
             Return False
         Else
             Return True
@@ -525,8 +524,8 @@ Public Module Funciones_generales
     Public Function obtener_nombres_configuraciones_modelo(swmodel As ModelDoc)
         '==============================================================================================
         ' CREADO 2022-01-31 
-        Dim config1 As Object
-        config1 = swmodel.GetConfigurationNames()
+        Dim configNames As Object
+        configNames = swmodel.GetConfigurationNames()
 
         Dim numberOfConfigs As Integer
         numberOfConfigs = swmodel.GetConfigurationCount()
@@ -541,10 +540,10 @@ Public Module Funciones_generales
 
         For i = 0 To numberOfConfigs - 1
 
-            Debug.Print(config1(i))
-            swConfig = swmodel.GetConfigurationByName(config1(i))
+            Debug.Print(configNames(i))
+            swConfig = swmodel.GetConfigurationByName(configNames(i))
 
-            Dim configuracion As String = config1(i)
+            Dim configuracion As String = configNames(i)
 
             If swConfig.IsDerived Then
                 IsDerived = True
@@ -552,7 +551,7 @@ Public Module Funciones_generales
                 IsDerived = False
             End If
         Next
-        Return config1
+        Return configNames
     End Function
     ''' <summary>
     ''' Obtiene las configuraciones de un modelo de SolidWorks.

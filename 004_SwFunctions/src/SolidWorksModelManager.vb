@@ -95,10 +95,10 @@ Public Class SolidWorksModelManager
         Try
             swCustPropMngr = swModel.Extension.CustomPropertyManager("")
             Dim fieldNames As Object = Nothing
-            Dim fieldIDs As Object = Nothing
-            Dim fieldValues As Object = Nothing
             Dim fieldTypes As Object = Nothing
+            Dim fieldValues As Object = Nothing
             Dim resolvedValues As Object = Nothing
+            Dim fieldLinks As Object = Nothing
 
             ' With no properties, GetAll3 is skipped and GeneralProperties stays an empty
             ' dictionary, never Nothing.
@@ -106,7 +106,7 @@ Public Class SolidWorksModelManager
                 ' The loop runs to Count, not to the array length, so it relies on GetAll3
                 ' returning at least Count entries in each array.
                 Dim Count As Integer = swCustPropMngr.Count
-                swCustPropMngr.GetAll3(fieldNames, fieldIDs, fieldValues, fieldTypes, resolvedValues)
+                swCustPropMngr.GetAll3(fieldNames, fieldTypes, fieldValues, resolvedValues, fieldLinks)
 
                 For i As Integer = 0 To Count - 1
                     Dim fieldName As String = fieldNames(i).ToString()
@@ -139,20 +139,20 @@ Public Class SolidWorksModelManager
                         }
 
                         ' Obtener las propiedades personalizadas de la configuración
-                        Dim swCustPropMngr_1 As SldWorks.CustomPropertyManager = Nothing
+                        Dim swConfCustPropMngr As SldWorks.CustomPropertyManager = Nothing
                         ' A failure here is discarded like the one above, and the configuration is
                         ' still added with whatever properties were read.
                         Try
-                            swCustPropMngr_1 = swModel.Extension.CustomPropertyManager(confName)
+                            swConfCustPropMngr = swModel.Extension.CustomPropertyManager(confName)
                             Dim fieldNames As Object = Nothing
-                            Dim fieldIDs As Object = Nothing
-                            Dim fieldValues As Object = Nothing
                             Dim fieldTypes As Object = Nothing
+                            Dim fieldValues As Object = Nothing
                             Dim resolvedValues As Object = Nothing
+                            Dim fieldLinks As Object = Nothing
 
-                            If Not swCustPropMngr_1 Is Nothing AndAlso swCustPropMngr_1.Count > 0 Then
-                                Dim Count As Integer = swCustPropMngr_1.Count
-                                swCustPropMngr_1.GetAll3(fieldNames, fieldIDs, fieldValues, fieldTypes, resolvedValues)
+                            If Not swConfCustPropMngr Is Nothing AndAlso swConfCustPropMngr.Count > 0 Then
+                                Dim Count As Integer = swConfCustPropMngr.Count
+                                swConfCustPropMngr.GetAll3(fieldNames, fieldTypes, fieldValues, resolvedValues, fieldLinks)
 
                                 For i As Integer = 0 To Count - 1
                                     Dim fieldName As String = fieldNames(i).ToString()
