@@ -70,19 +70,19 @@ Module Module1
         )
 
         ' Crear opciones del menú
-        Dim menuItem1 As New ToolStripMenuItem(cerrarProcesosTexto)
-        AddHandler menuItem1.Click, AddressOf MenuItem1_Click
-        Dim menuItem2 As New ToolStripMenuItem(cerrarReiniciarTexto)
-        AddHandler menuItem2.Click, AddressOf MenuItem2_Click
-        Dim menuItem3 As New ToolStripMenuItem(reiniciarPDM_ExplorerTexto)
-        AddHandler menuItem3.Click, AddressOf MenuItem3_Click
+        Dim closeProcessesItem As New ToolStripMenuItem(cerrarProcesosTexto)
+        AddHandler closeProcessesItem.Click, AddressOf CloseProcessesItem_Click
+        Dim restartSolidWorksItem As New ToolStripMenuItem(cerrarReiniciarTexto)
+        AddHandler restartSolidWorksItem.Click, AddressOf RestartSolidWorksItem_Click
+        Dim restartPdmExplorerItem As New ToolStripMenuItem(reiniciarPDM_ExplorerTexto)
+        AddHandler restartPdmExplorerItem.Click, AddressOf RestartPdmExplorerItem_Click
         Dim exitItem As New ToolStripMenuItem(salirTexto)
         AddHandler exitItem.Click, AddressOf ExitItem_Click
 
         ' Añadir opciones al menú contextual
-        contextMenu.Items.Add(menuItem1)
-        contextMenu.Items.Add(menuItem2)
-        contextMenu.Items.Add(menuItem3)
+        contextMenu.Items.Add(closeProcessesItem)
+        contextMenu.Items.Add(restartSolidWorksItem)
+        contextMenu.Items.Add(restartPdmExplorerItem)
         contextMenu.Items.Add(New ToolStripSeparator())
         contextMenu.Items.Add(exitItem)
 
@@ -168,7 +168,7 @@ Module Module1
     End Sub
 
     ' Funciones de los elementos del menú
-    Private Sub MenuItem1_Click(sender As Object, e As EventArgs)
+    Private Sub CloseProcessesItem_Click(sender As Object, e As EventArgs)
         Try
             cerrarProceso("sldworks")
         Catch ex As Exception
@@ -185,7 +185,7 @@ Module Module1
         End Try
     End Sub
 
-    Private Sub MenuItem2_Click(sender As Object, e As EventArgs)
+    Private Sub RestartSolidWorksItem_Click(sender As Object, e As EventArgs)
         Try
             ' The running instances must be gone before a new one is launched.
             cerrarProceso("sldworks")
@@ -203,7 +203,7 @@ Module Module1
         End Try
     End Sub
 
-    Private Sub MenuItem3_Click(sender As Object, e As EventArgs)
+    Private Sub RestartPdmExplorerItem_Click(sender As Object, e As EventArgs)
         Try
             ReiniciarPDMYExplorer()
         Catch ex As Exception
@@ -271,14 +271,14 @@ Module Module1
                 Process.Start(versiones.Values.First())?.Dispose()
             Else
                 ' Mostrar el formulario para seleccionar la versión
-                Dim version As String = MostrarSeleccionDeVersion(versiones)
+                Dim rutaVersion As String = MostrarSeleccionDeVersion(versiones)
 
                 ' Si se seleccionó una versión, iniciarla
-                If Not String.IsNullOrEmpty(version) Then
+                If Not String.IsNullOrEmpty(rutaVersion) Then
                     ' Launch errors for the chosen version are ignored, so no message is shown for
                     ' them.
                     Try
-                        Process.Start(version)?.Dispose()
+                        Process.Start(rutaVersion)?.Dispose()
                     Catch ex As Exception
 
                     End Try
@@ -304,21 +304,21 @@ Module Module1
 
         Try
             ' Acceder al registro de Windows para encontrar las rutas de instalación de SolidWorks
-            Dim curren_version_key As RegistryKey
-            Dim curren_version_subKey As RegistryKey
+            Dim localMachineKey As RegistryKey
+            Dim solidWorksImKey As RegistryKey
 
-            curren_version_key = Registry.LocalMachine
+            localMachineKey = Registry.LocalMachine
             ' Reads the 32-bit registry view under HKLM; if the key is missing the result stays
             ' empty.
-            curren_version_subKey = curren_version_key.OpenSubKey("SOFTWARE\WOW6432Node\SolidWorks\IM")
+            solidWorksImKey = localMachineKey.OpenSubKey("SOFTWARE\WOW6432Node\SolidWorks\IM")
 
-            If curren_version_subKey IsNot Nothing Then
+            If solidWorksImKey IsNot Nothing Then
 
                 ' Lista para almacenar las versiones encontradas
                 Dim versions As New List(Of KeyValuePair(Of String, Integer))
 
                 ' Obtener los valores que empiezan con "InstallDir"
-                For Each valueName In curren_version_subKey.GetValueNames()
+                For Each valueName In solidWorksImKey.GetValueNames()
                     ' Filtramos solo los valores que comienzan con "InstallDir"
                     If valueName.StartsWith("InstallDir") Then
                         ' Extraer el número de versión
@@ -336,20 +336,19 @@ Module Module1
 
                 ' Validar rutas y filtrar duplicados
                 For Each entry In versions
-                    Dim result As String = entry.Key
                     ' The value name came from GetValueNames, so the value exists when it is read
                     ' here.
-                    Dim ruta As String = curren_version_subKey.GetValue(result).ToString()
+                    Dim ruta As String = solidWorksImKey.GetValue(entry.Key).ToString()
 
                     If Not String.IsNullOrEmpty(ruta) Then
-                        Dim directoryPath As String = BuscarSLDWORKSEnSubcarpetas(ruta)
+                        Dim executablePath As String = BuscarSLDWORKSEnSubcarpetas(ruta)
 
                         ' Versions are visited from highest to lowest, so when two entries point
                         ' to the same executable only the higher version number keeps it.
-                        If Not String.IsNullOrEmpty(directoryPath) AndAlso Not versiones.ContainsValue(directoryPath) Then
+                        If Not String.IsNullOrEmpty(executablePath) AndAlso Not versiones.ContainsValue(executablePath) Then
                             ' The key is the version number as text and the value is the full path
                             ' of the executable found under that directory.
-                            versiones.Add(entry.Value.ToString(), directoryPath)
+                            versiones.Add(entry.Value.ToString(), executablePath)
                         End If
                     End If
                 Next

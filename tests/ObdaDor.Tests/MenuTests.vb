@@ -62,7 +62,7 @@ Public Class MenuTests
         Dim iniciados = {Process.Start(sldworksExe), Process.Start(sldworksExe)}
         Assert.Equal(2, Procesos("sldworks", 2).Length)
 
-        Llamar("MenuItem1_Click", Nothing, EventArgs.Empty)
+        Llamar("CloseProcessesItem_Click", Nothing, EventArgs.Empty)
 
         Assert.All(iniciados, Sub(p) Assert.True(p.HasExited))
         Assert.Empty(Process.GetProcessesByName("sldworks"))
@@ -97,7 +97,7 @@ Public Class MenuTests
         reloj.Start()
         Dim nuevo As Process = Nothing
         Try
-            ConVersiones(versiones, Function() Llamar("MenuItem2_Click", Nothing, EventArgs.Empty))
+            ConVersiones(versiones, Function() Llamar("RestartSolidWorksItem_Click", Nothing, EventArgs.Empty))
             nuevo = Procesos("sldworks", 1).Single()
 
             Assert.True(anterior.HasExited)
@@ -122,7 +122,7 @@ Public Class MenuTests
         Dim pathAnterior = Environment.GetEnvironmentVariable("PATH")
         Environment.SetEnvironmentVariable("PATH", Path.GetDirectoryName(explorerExe) & Path.PathSeparator & pathAnterior)
         Try
-            Llamar("MenuItem3_Click", Nothing, EventArgs.Empty)
+            Llamar("RestartPdmExplorerItem_Click", Nothing, EventArgs.Empty)
 
             Assert.True(pdm.HasExited)
             Assert.True(anterior.HasExited)
