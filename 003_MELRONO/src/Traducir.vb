@@ -86,9 +86,8 @@ Public Module Traducir
     Public Function TranslateMessage(constantName As String) As String
         ' LoadTranslations stores each entry under its name without the language suffix, so the
         ' language is the one last loaded.
-        Dim translatedMessage As String = constantName
-        If translations.ContainsKey(translatedMessage) Then
-            Return translations(translatedMessage)
+        If translations.ContainsKey(constantName) Then
+            Return translations(constantName)
         Else
             ' A missing entry returns the name itself rather than failing.
             Return constantName ' Devolver el nombre original si no se encuentra la traducción
