@@ -338,11 +338,11 @@ Partial Public Class PRIVORIXExport
         Dim bb As Integer = CInt(Clamp01(b) * 255.0)
         Dim aa As Integer = CInt(Clamp01(alpha) * 255.0)
         Dim mm As Integer = CInt(Clamp01(metallic) * 100.0)
-        Dim rr2 As Integer = CInt(Clamp01(roughness) * 100.0)
+        Dim roughnessPercent As Integer = CInt(Clamp01(roughness) * 100.0)
 
         Return String.Format(Globalization.CultureInfo.InvariantCulture,
                              "LigeroSinTexturas_{0:X2}{1:X2}{2:X2}_A{3:X2}_M{4:000}_R{5:000}",
-                             rr, gg, bb, aa, mm, rr2)
+                             rr, gg, bb, aa, mm, roughnessPercent)
     End Function
 
     Private Function AplicarColorRepresentativoDeTexturaLigera(compData As ComponentMeshData,

@@ -51,11 +51,11 @@ Partial Public Class PRIVORIXExport
         Dim ID2 As Integer
         Try
             Dim [variant] As Object = config.GetDisplayStates()
-            Dim CountConfDipKeys As Integer = config.GetDisplayStatesCount()
+            Dim displayStateCount As Integer = config.GetDisplayStatesCount()
             Debug.Print("This configuration's display states =")
             ' The loop count comes from GetDisplayStatesCount, not from the length of the array it
             ' indexes.
-            For j As Integer = 0 To CountConfDipKeys - 1
+            For j As Integer = 0 To displayStateCount - 1
                 Debug.Print(" Display state name = " & [variant](j))
             Next j
             ' Recorrer todas las apariencias
@@ -163,12 +163,12 @@ Partial Public Class PRIVORIXExport
         ' current value stays as it is.
         Try
             ' Se toma el material del primer sólido de la pieza
-            Dim hasSelection As Boolean = If(bodiesVar IsNot Nothing, DirectCast(bodiesVar, Object()).Length > 0, False)
-            If hasSelection Then
-                Dim selectedBody As Body2 = CType(DirectCast(bodiesVar, Object())(0), Body2)
+            Dim hasBodies As Boolean = If(bodiesVar IsNot Nothing, DirectCast(bodiesVar, Object()).Length > 0, False)
+            If hasBodies Then
+                Dim firstBody As Body2 = CType(DirectCast(bodiesVar, Object())(0), Body2)
                 Dim nombreMaterial As String = ""
                 Dim materialProperties As Object = Nothing
-                materialProperties = selectedBody.GetMaterialPropertyValues(swInConfigurationOpts_e.swThisConfiguration, Nothing)
+                materialProperties = firstBody.GetMaterialPropertyValues(swInConfigurationOpts_e.swThisConfiguration, Nothing)
                 If materialProperties IsNot Nothing Then
                     Dim props As Double() = DirectCast(materialProperties, Double())
                     If props.Length >= 6 Then

@@ -523,12 +523,12 @@ Partial Public Class PRIVORIXExport
         ' Selection rules: an explicit name wins. Otherwise the exploded view that is already
         ' active is used, otherwise the only view. With several views and no choice, the export
         ' stops.
-        Dim nombreVistaSeleccionado = If(NombreVistaExplosionadaSeleccionada, "").Trim()
-        If String.IsNullOrWhiteSpace(nombreVistaSeleccionado) Then
+        Dim nombreVistaSolicitada = If(NombreVistaExplosionadaSeleccionada, "").Trim()
+        If String.IsNullOrWhiteSpace(nombreVistaSolicitada) Then
             If estabaExplosionada AndAlso Not String.IsNullOrWhiteSpace(nombreVistaActivaOriginal) Then
-                nombreVistaSeleccionado = nombreVistaActivaOriginal
+                nombreVistaSolicitada = nombreVistaActivaOriginal
             ElseIf vistasExplosionadas.Count = 1 Then
-                nombreVistaSeleccionado = vistasExplosionadas(0)
+                nombreVistaSolicitada = vistasExplosionadas(0)
             Else
                 Throw New InvalidOperationException("La configuracion activa contiene varias vistas explosionadas. Indique cual debe exportarse.")
             End If
@@ -536,9 +536,9 @@ Partial Public Class PRIVORIXExport
 
         ' The match ignores case and returns the spelling stored in the assembly, which is what
         ' gets passed to ShowExploded2. It returns Nothing when there is no match.
-        Dim nombreVistaSeleccionada = vistasExplosionadas.Find(Function(nombre) String.Equals(nombre, nombreVistaSeleccionado, StringComparison.OrdinalIgnoreCase))
+        Dim nombreVistaSeleccionada = vistasExplosionadas.Find(Function(nombre) String.Equals(nombre, nombreVistaSolicitada, StringComparison.OrdinalIgnoreCase))
         If String.IsNullOrWhiteSpace(nombreVistaSeleccionada) Then
-            Throw New InvalidOperationException("La vista explosionada seleccionada no existe en la configuracion activa: " & nombreVistaSeleccionado)
+            Throw New InvalidOperationException("La vista explosionada seleccionada no existe en la configuracion activa: " & nombreVistaSolicitada)
         End If
 
         Dim estado = New EstadoVistaExplosionadaOriginal() With {
