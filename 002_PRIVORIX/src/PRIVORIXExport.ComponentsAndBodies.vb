@@ -76,7 +76,7 @@ Partial Public Class PRIVORIXExport
 
             ' GetType 2 is an assembly document and 1 is a part document. Anything else, or a
             ' component with no loaded model, gets an empty node.
-            If swCompModel IsNot Nothing AndAlso swCompModel.GetType() = 2 Then
+            If swCompModel IsNot Nothing AndAlso swCompModel.GetType() = swDocumentTypes_e.swDocASSEMBLY Then
                 ' *** ES UN SUBENSAMBLAJE ***
                 currentNode.IsAssembly = True
                 Debug.Print($"  -> Es subensamblaje: {swCompName}")
@@ -137,7 +137,7 @@ Partial Public Class PRIVORIXExport
                     nodes.Add(currentNode)
                     nodeIndex = nodes.Count ' *** ACTUALIZAR nodeIndex INMEDIATAMENTE ***
                 End If
-            ElseIf swCompModel IsNot Nothing AndAlso swCompModel.GetType() = 1 Then
+            ElseIf swCompModel IsNot Nothing AndAlso swCompModel.GetType() = swDocumentTypes_e.swDocPART Then
                 ' *** ES UNA PIEZA ***
                 Debug.Print($"  -> Es pieza: {swCompName}")
 
@@ -305,7 +305,7 @@ Partial Public Class PRIVORIXExport
 
             If swCompModel IsNot Nothing Then
                 ' *** PROCESAR CADA CUERPO DEL COMPONENTE ***
-                If swCompModel.GetType() = 1 Then ' Es una pieza
+                If swCompModel.GetType() = swDocumentTypes_e.swDocPART Then ' Es una pieza
                     Dim swBodies As Object = GetBodiesForComponent(swComp, swCompModel)
 
                     Dim appearanceContextModel As ModelDoc2 = GetAppearanceContextModel(swCompModel)
