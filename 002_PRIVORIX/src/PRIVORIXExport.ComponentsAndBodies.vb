@@ -8,10 +8,6 @@ Imports System.Web.Script.Serialization
 
 Partial Public Class PRIVORIXExport
 
-    ' ==========================================
-    ' *** CONSTRUCCIÓN JERÁRQUICA RECURSIVA DEL GLB ***
-    ' ==========================================
-
     Private Function ProcessComponentHierarchically(swComp As SolidWorks.Interop.sldworks.Component2,
                                                     ByRef nodes As List(Of HierarchicalNode),
                                                     ByRef uniqueComponents As List(Of UniqueComponent),
@@ -20,7 +16,6 @@ Partial Public Class PRIVORIXExport
                                                     Optional ByVal inheritedAssemblyMaterial As MaterialDescriptor = Nothing,
                                                     Optional ByVal occurrenceContext As OccurrenceDeduplicationContext = Nothing) As Integer
 
-        ' *** CRÍTICO: Siempre retornar un índice válido ***
         Dim currentIndex As Integer = -1
         ' The node and unique-mesh counts are snapshots for the Catch block. Everything this call
         ' or its recursion appends past these points is rolled back on failure.
@@ -77,11 +72,9 @@ Partial Public Class PRIVORIXExport
             ' GetType 2 is an assembly document and 1 is a part document. Anything else, or a
             ' component with no loaded model, gets an empty node.
             If swCompModel IsNot Nothing AndAlso swCompModel.GetType() = swDocumentTypes_e.swDocASSEMBLY Then
-                ' *** ES UN SUBENSAMBLAJE ***
                 currentNode.IsAssembly = True
                 Debug.Print($"  -> Es subensamblaje: {swCompName}")
 
-                ' *** OBTENER SUBCOMPONENTES PRIMERO ***
                 Dim swChildren As Object = Nothing
                 Dim inheritedMaterialForChildren As MaterialDescriptor = CloneMaterial(inheritedAssemblyMaterial)
                 ' The assembly's own appearance is only looked up when nothing was inherited. The
@@ -95,24 +88,20 @@ Partial Public Class PRIVORIXExport
                 End If
 
                 swChildren = GetMergedComponentChildrenSafe(swComp, occurrenceKey, occurrenceContext)
-                ' *** CRÍTICO: Verificar que los children no sean Nothing ***
                 If swChildren IsNot Nothing Then
                     Debug.Print($"  -> Encontrados {CType(swChildren, Object()).Length} subcomponentes")
 
-                    ' *** AGREGAR NODO DEL ENSAMBLAJE ANTES DE PROCESAR HIJOS ***
                     nodes.Add(currentNode)
                     ' nodeIndex is kept equal to nodes.Count after every Add, so the caller sees
                     ' the current count through ByRef.
-                    nodeIndex = nodes.Count ' *** ACTUALIZAR nodeIndex INMEDIATAMENTE ***
+                    nodeIndex = nodes.Count
 
-                    ' *** AHORA PROCESAR HIJOS RECURSIVAMENTE ***
                     For Each swChild As SolidWorks.Interop.sldworks.Component2 In CType(swChildren, Object())
                         PumpUiDuringGlbExport(False)
                         ' Suppressed children get no node at all.
                         If Not swChild.IsSuppressed() Then
                             Debug.Print($"    -> Procesando hijo: {swChild.Name2}")
 
-                            ' *** RECURSIÓN PARA PROCESAR EL HIJO ***
                             Dim childIndex As Integer = ProcessComponentHierarchically(swChild,
                                                                        nodes,
                                                                        uniqueComponents,
@@ -121,11 +110,10 @@ Partial Public Class PRIVORIXExport
                                                                        inheritedMaterialForChildren,
                                                                        occurrenceContext)
 
-                            ' *** AGREGAR SIEMPRE SI NO ES ERROR ***
                             If childIndex >= 0 Then
                                 currentNode.Children.Add(childIndex)
                                 Debug.Print($"    -> Agregado hijo {swChild.Name2} con índice {childIndex}")
-                                nodeIndex = nodes.Count ' *** ACTUALIZAR nodeIndex DESPUÉS DE CADA HIJO ***
+                                nodeIndex = nodes.Count
                             End If
                         End If
                     Next
@@ -133,15 +121,12 @@ Partial Public Class PRIVORIXExport
                     Debug.Print($"  -> Subensamblaje {swCompName} tiene children: [{String.Join(", ", currentNode.Children)}]")
                 Else
                     Debug.Print($"  -> Subensamblaje {swCompName} no tiene componentes")
-                    ' *** AGREGAR NODO SIN HIJOS ***
                     nodes.Add(currentNode)
-                    nodeIndex = nodes.Count ' *** ACTUALIZAR nodeIndex INMEDIATAMENTE ***
+                    nodeIndex = nodes.Count
                 End If
             ElseIf swCompModel IsNot Nothing AndAlso swCompModel.GetType() = swDocumentTypes_e.swDocPART Then
-                ' *** ES UNA PIEZA ***
                 Debug.Print($"  -> Es pieza: {swCompName}")
 
-                ' *** VERIFICAR SI YA PROCESAMOS ESTA PIEZA (PUEDE APARECER EN MÚLTIPLES LUGARES) ***
                 Dim reuseKey As String = GetComponentReuseKey(swComp, inheritedAssemblyMaterial)
                 Dim compGeometryKey As String = GetComponentGeometryKey(swComp)
                 Dim uniqueIndex As UniqueComponent = Nothing
@@ -153,11 +138,9 @@ Partial Public Class PRIVORIXExport
                     uniqueIndex = componentMap(reuseKey)
                     Debug.Print($"  -> Reutilizando mesh {uniqueIndex.MeshIndex} por clave segura para {swCompName}")
                 ElseIf componentMap.ContainsKey(compGeometryKey) Then
-                    ' *** PIEZA DUPLICADA - REUTILIZAR MESH ***
                     uniqueIndex = componentMap(compGeometryKey)
                     Debug.Print($"  -> Reutilizando mesh {uniqueIndex.MeshIndex} para {swCompName}")
                 Else
-                    ' *** PRIMERA VEZ QUE VEMOS ESTA PIEZA - PROCESARLA ***
                     Dim componentData As ComponentMeshData = ProcessComponent(swComp, inheritedAssemblyMaterial)
 
                     ' Alternate representations of the same occurrence are only tried when the
@@ -203,17 +186,14 @@ Partial Public Class PRIVORIXExport
                     Debug.Print($"  -> Pieza {swCompName} asignada a mesh {currentNode.MeshIndex}")
                 End If
 
-                ' *** AGREGAR NODO DE PIEZA ***
                 nodes.Add(currentNode)
-                nodeIndex = nodes.Count ' *** ACTUALIZAR nodeIndex INMEDIATAMENTE ***
+                nodeIndex = nodes.Count
             Else
                 Debug.Print($"  -> Componente desconocido: {swCompName}")
-                ' *** AGREGAR NODO PARA COMPONENTE DESCONOCIDO ***
                 nodes.Add(currentNode)
-                nodeIndex = nodes.Count ' *** ACTUALIZAR nodeIndex INMEDIATAMENTE ***
+                nodeIndex = nodes.Count
             End If
 
-            ' *** SIEMPRE RETORNAR EL ÍNDICE DEL NODO CREADO ***
             Return currentIndex
 
         Catch ex As Exception
@@ -265,9 +245,8 @@ Partial Public Class PRIVORIXExport
                 Next
             End If
 
-            ' *** CRÍTICO: Actualizar nodeIndex incluso en caso de error ***
             nodeIndex = nodes.Count
-            Return -1 ' *** RETORNAR ÍNDICE SIN COMPONENTES PARA ERRORES ***
+            Return -1
         End Try
     End Function
 
@@ -277,10 +256,8 @@ Partial Public Class PRIVORIXExport
             PumpUiDuringGlbExport(False)
             Dim componentData As New ComponentMeshData()
 
-            ' *** OBTENER NOMBRE DEL COMPONENTE ***
             componentData.Name = swComp.Name2
 
-            ' *** OBTENER TRANSFORMACIÓN REAL PARA VISUALIZACIÓN EN COINCIDENCIAS ***
             Dim swCompTransform As MathTransform = ObtenerTransformacionComponenteParaExportacion(swComp)
             If swCompTransform IsNot Nothing Then
                 Dim transformArray As Object = swCompTransform.ArrayData
@@ -300,11 +277,9 @@ Partial Public Class PRIVORIXExport
                 componentData.Transform = CreateIdentityMatrix()
             End If
 
-            ' *** PROCESAR GEOMETRÍA DEL COMPONENTE ***
             Dim swCompModel As ModelDoc2 = swComp.GetModelDoc2
 
             If swCompModel IsNot Nothing Then
-                ' *** PROCESAR CADA CUERPO DEL COMPONENTE ***
                 If swCompModel.GetType() = swDocumentTypes_e.swDocPART Then ' Es una pieza
                     Dim swBodies As Object = GetBodiesForComponent(swComp, swCompModel)
 
@@ -379,13 +354,11 @@ Partial Public Class PRIVORIXExport
                         ' so per-face material properties are not read in that case.
                         Dim resolveFaceMaterialProperties As Boolean = ShouldResolveFaceMaterialProperties(appearanceLookup, usarModoSeguroApariencias)
 
-                        ' *** PROCESAR CUERPOS CON TERMINOLOGÍA CORRECTA ***
                         ProcessBodies(swBodies, componentData, appearanceContextModel, appearanceLookup, usarModoSeguroApariencias, resolveFaceMaterialProperties)
                     End If
                 End If
             End If
 
-            ' *** VERIFICAR QUE EL COMPONENTE TENGA GEOMETRÍA ***
             If componentData.Primitives.Count = 0 OrElse
            Not componentData.Primitives.Any(Function(p) p IsNot Nothing AndAlso p.Vertices.Count > 0 AndAlso p.Indices.Count > 0) Then
                 Debug.Print($"Componente sin geometría exportable: {componentData.Name}")
