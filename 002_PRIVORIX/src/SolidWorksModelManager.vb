@@ -47,8 +47,8 @@ Public Class SolidWorksModelManager
             ' Obtener propiedades del modelo general
             Dim propertyNames As Object = Nothing
             Dim propertyTypes As Object = Nothing
-            Dim propertyResolvedValues As Object = Nothing
             Dim propertyValues As Object = Nothing
+            Dim propertyResolvedValues As Object = Nothing
             Dim propertyLinkToText As Object = Nothing
 
             ' When there are no properties, GetAll3 is not called and the output arrays stay
@@ -58,10 +58,10 @@ Public Class SolidWorksModelManager
                 ' indexed directly by that count.
                 Dim propertyCount As Integer = generalPropertyManager.Count
 
-                generalPropertyManager.GetAll3(propertyNames, propertyTypes, propertyResolvedValues, propertyValues, propertyLinkToText)
+                generalPropertyManager.GetAll3(propertyNames, propertyTypes, propertyValues, propertyResolvedValues, propertyLinkToText)
                 For i As Integer = 0 To propertyCount - 1
                     Dim propertyName As String = propertyNames(i).ToString()
-                    Dim propertyValue As String = propertyResolvedValues(i).ToString()
+                    Dim propertyValue As String = propertyValues(i).ToString()
                     ' Add throws on a repeated name, so a duplicate ends this loop through the
                     ' Catch and drops the remaining general properties.
                     modelProperties.GeneralProperties.Add(propertyName, propertyValue)
@@ -105,17 +105,17 @@ Public Class SolidWorksModelManager
 
                             Dim configPropertyNames As Object = Nothing
                             Dim configPropertyTypes As Object = Nothing
-                            Dim configPropertyResolvedValues As Object = Nothing
                             Dim configPropertyValues As Object = Nothing
+                            Dim configPropertyResolvedValues As Object = Nothing
                             Dim configPropertyLinkToText As Object = Nothing
 
                             If configPropertyManager IsNot Nothing AndAlso configPropertyManager.Count > 0 Then
                                 Dim configPropertyCount As Integer = configPropertyManager.Count
-                                configPropertyManager.GetAll3(configPropertyNames, configPropertyTypes, configPropertyResolvedValues, configPropertyValues, configPropertyLinkToText)
+                                configPropertyManager.GetAll3(configPropertyNames, configPropertyTypes, configPropertyValues, configPropertyResolvedValues, configPropertyLinkToText)
 
                                 For i As Integer = 0 To configPropertyCount - 1
                                     Dim propertyName As String = configPropertyNames(i).ToString()
-                                    Dim propertyValue As String = configPropertyResolvedValues(i).ToString()
+                                    Dim propertyValue As String = configPropertyValues(i).ToString()
                                     configProperties.Properties.Add(propertyName, propertyValue)
                                 Next
                             End If
