@@ -1,13 +1,13 @@
 ''' <summary>
 ''' Representa los diferentes modos en los que se puede exportar un modelo 3D al formato GLB
-''' desde AR. Esta enumeraci√≥n permite seleccionar el estado del modelo ensamblado que se desea
+''' desde AR. Esta enumeración permite seleccionar el estado del modelo ensamblado que se desea
 ''' exportar: como ensamblaje completo, con piezas explosionadas o como secuencia animada de
 ''' explosiones.
 ''' </summary>
 ''' <remarks>
-''' Cuando el m√©todo de exportaci√≥n o la configuraci√≥n del sistema solicitan uno de estos modos,
-''' se interpreta el valor como un identificador expl√≠cito del tipo de exportaci√≥n que debe
-''' realizarse sobre el ensamblaje activo, no como una simple configuraci√≥n est√©tica o
+''' Cuando el método de exportación o la configuración del sistema solicitan uno de estos modos,
+''' se interpreta el valor como un identificador explícito del tipo de exportación que debe
+''' realizarse sobre el ensamblaje activo, no como una simple configuración estética o
 ''' visual.
 ''' </remarks>
 Public Enum ModoGlbExportAR

@@ -1,7 +1,7 @@
 ''' <summary>
-''' Representa los diferentes modos de orientaci√≥n que puede adoptar la exportaci√≥n
-''' en AR. Esta enumeraci√≥n determina la relaci√≥n espacial entre el modelo 3D y el
-''' marcador de anclaje, por ejemplo si el objeto se situar√° apoyado sobre el suelo o
+''' Representa los diferentes modos de orientación que puede adoptar la exportación
+''' en AR. Esta enumeración determina la relación espacial entre el modelo 3D y el
+''' marcador de anclaje, por ejemplo si el objeto se situará apoyado sobre el suelo o
 ''' adherido a una superficie vertical (pared).
 ''' </summary>
 Public Enum OrientacionExportAR
