@@ -482,17 +482,17 @@ Public Class ExportadorAR
         ' subassembly produce three nodes, each with qty 3.
         Dim cantidades As New Dictionary(Of String, Integer)(StringComparer.OrdinalIgnoreCase)
         For Each hijo As Object In CType(hijos, Object())
-            Dim h2 = TryCast(hijo, Component2)
-            If h2 Is Nothing Then Continue For
+            Dim componenteHijo = TryCast(hijo, Component2)
+            If componenteHijo Is Nothing Then Continue For
             Try
                 ' Suppressed children, and children whose state cannot be read, are left out of
                 ' both the tree and the counts.
-                If h2.IsSuppressed() Then Continue For
+                If componenteHijo.IsSuppressed() Then Continue For
             Catch
                 Continue For
             End Try
-            compsHijos.Add(h2)
-            Dim clave = ClaveComponente(h2)
+            compsHijos.Add(componenteHijo)
+            Dim clave = ClaveComponente(componenteHijo)
             If cantidades.ContainsKey(clave) Then
                 cantidades(clave) += 1
             Else
@@ -500,9 +500,9 @@ Public Class ExportadorAR
             End If
         Next
 
-        For Each hc In compsHijos
-            Dim clave = ClaveComponente(hc)
-            nodo.Hijos.Add(CapturarNodoComponente(hc, cantidades(clave), nivel + 1))
+        For Each componenteHijo In compsHijos
+            Dim clave = ClaveComponente(componenteHijo)
+            nodo.Hijos.Add(CapturarNodoComponente(componenteHijo, cantidades(clave), nivel + 1))
         Next
         Return nodo
     End Function
@@ -2058,16 +2058,16 @@ Public Class ExportadorAR
         Dim crc = Crc32(Encoding.UTF8.GetBytes(semilla.ToLowerInvariant())).ToString(Globalization.CultureInfo.InvariantCulture)
         Dim ultimo As String = crc.Substring(crc.Length - 1, 1)
 
-        Dim primerDigito As String = "0"
+        Dim primeraLetra As String = "0"
         For Each c In hashMd5
             If Not Char.IsDigit(c) Then
-                primerDigito = c.ToString()
+                primeraLetra = c.ToString()
                 Exit For
             End If
         Next
 
         Dim dosPrimeros As String = If(hashMd5.Length >= 2, hashMd5.Substring(0, 2), hashMd5.PadRight(2, "0"c))
-        Return (ultimo & "/" & primerDigito & "/" & dosPrimeros).ToLowerInvariant()
+        Return (ultimo & "/" & primeraLetra & "/" & dosPrimeros).ToLowerInvariant()
     End Function
 
     Private Function Md5Hex(texto As String) As String
@@ -2254,13 +2254,13 @@ Public Class ExportadorAR
         ' Keys are dropped from tracking only when every open document could be identified.
         ' Otherwise all keys are kept for the final close, since an unidentified document could
         ' still be one of them.
-        Dim seguirSiguiendoRastreando As Boolean = cierreCompleto
+        Dim todosIdentificados As Boolean = cierreCompleto
         For Each clave In objetivo
             If clavesActuales.Contains(clave) Then
                 cierreCompleto = False
                 Continue For
             End If
-            If seguirSiguiendoRastreando Then
+            If todosIdentificados Then
                 Me._documentosPropiedadExportador.Remove(clave)
                 claves.Remove(clave)
             End If

@@ -182,19 +182,19 @@ Partial Public Class F_ExportAR
             Return idLicenciaNormalizado.ToLowerInvariant()
         End If
 
-        Dim ofNormalizado As String = (If(numeroLicencia, String.Empty)).Trim()
-        If String.IsNullOrWhiteSpace(ofNormalizado) Then
+        Dim numeroLicenciaNormalizado As String = (If(numeroLicencia, String.Empty)).Trim()
+        If String.IsNullOrWhiteSpace(numeroLicenciaNormalizado) Then
             Return String.Empty
         End If
         ' The prefix is the text before the first hyphen of the licence number. For example,
         ' number "AB12-3456-XY" with id "77F" gives "ab12-77f". A number starting with "-" has an
         ' empty prefix and yields an empty id.
-        Dim partesOf As String() = ofNormalizado.Split("-"c)
-        If partesOf.Length = 0 OrElse String.IsNullOrWhiteSpace(partesOf(0)) Then
+        Dim partesNumeroLicencia As String() = numeroLicenciaNormalizado.Split("-"c)
+        If partesNumeroLicencia.Length = 0 OrElse String.IsNullOrWhiteSpace(partesNumeroLicencia(0)) Then
             Return String.Empty
         End If
 
-        Return (partesOf(0).Trim() & "-" & idLicenciaNormalizado).ToLowerInvariant()
+        Return (partesNumeroLicencia(0).Trim() & "-" & idLicenciaNormalizado).ToLowerInvariant()
     End Function
 
 #End Region
