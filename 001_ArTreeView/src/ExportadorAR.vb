@@ -328,7 +328,7 @@ Public Class ExportadorAR
     Private Function CapturarContextoModelo() As ContextoModeloAR
         Dim revision = Convert.ToString(Me._swApp.RevisionNumber())
         Dim versionPrincipal As Integer
-        If Not Integer.TryParse(revision.Split("."c)(0), versionPrincipal) OrElse versionPrincipal < MaxProfundidadArbol Then
+        If Not Integer.TryParse(revision.Split("."c)(0), versionPrincipal) OrElse versionPrincipal < 30 Then
             Fallar("La exportación AR requiere SOLIDWORKS 2022 o posterior.")
         End If
 
@@ -1836,8 +1836,8 @@ Public Class ExportadorAR
         End If
 
         Dim unicas = urls.Distinct(StringComparer.OrdinalIgnoreCase).ToList()
-        For i As Integer = 0 To unicas.Count - 1 Step MaxProfundidadArbol
-            Dim lote = unicas.Skip(i).Take(MaxProfundidadArbol).ToList()
+        For i As Integer = 0 To unicas.Count - 1 Step 30
+            Dim lote = unicas.Skip(i).Take(30).ToList()
             Try
                 ' This sets TLS 1.2 for the whole process through ServicePointManager, not only
                 ' for this request.
