@@ -335,7 +335,7 @@ Public Class ExportadorAR
         Dim tipoDocumento = Me._modelo.GetType()
         ' Type 1 is a part and 2 an assembly, matching TipoDesdeExtension. Drawings and anything
         ' else are rejected.
-        If tipoDocumento <> 1 AndAlso tipoDocumento <> 2 Then
+        If tipoDocumento <> CInt(swDocumentTypes_e.swDocPART) AndAlso tipoDocumento <> CInt(swDocumentTypes_e.swDocASSEMBLY) Then
             Fallar("El documento activo debe ser una pieza o un ensamblaje.")
         End If
 
@@ -393,7 +393,7 @@ Public Class ExportadorAR
         ' Lightweight components are resolved first so that GetModelDoc2 can return documents and
         ' custom properties can be read. If resolving fails, the tree is still captured; those
         ' nodes fall back to the file extension and the default drawing name.
-        If modelo.GetType() = 2 Then
+        If modelo.GetType() = CInt(swDocumentTypes_e.swDocASSEMBLY) Then
             Try
                 Dim asm As AssemblyDoc = TryCast(modelo, AssemblyDoc)
                 If asm IsNot Nothing Then
@@ -561,13 +561,13 @@ Public Class ExportadorAR
             Dim vistaExplosionada As String = String.Empty
             ' Parts are always exported assembled. An assembly without an exploded view falls back
             ' to assembled mode with a warning.
-            If contexto.TipoDocumento = 2 AndAlso modoExportacion <> ModoGlbExportAR.Montado Then
+            If contexto.TipoDocumento = CInt(swDocumentTypes_e.swDocASSEMBLY) AndAlso modoExportacion <> ModoGlbExportAR.Montado Then
                 vistaExplosionada = ElegirVistaExplosionada(Me._modelo, contexto.Configuracion)
                 If String.IsNullOrWhiteSpace(vistaExplosionada) Then
                     RegistrarAviso("El ensamblaje no tiene una vista explosionada; se exportará montado.")
                     modoExportacion = ModoGlbExportAR.Montado
                 End If
-            ElseIf contexto.TipoDocumento <> 2 Then
+            ElseIf contexto.TipoDocumento <> CInt(swDocumentTypes_e.swDocASSEMBLY) Then
                 modoExportacion = ModoGlbExportAR.Montado
             End If
             If ExportarConPrivorix(Me._modelo, rutaSalida, modoExportacion, vistaExplosionada, detallePrivorix) Then
@@ -631,7 +631,7 @@ Public Class ExportadorAR
             AsignarPropiedad(exportador, "UsarTexturasNivelEnsamblaje", True)
             AsignarPropiedad(exportador, "ExportarMaterialesLigeroSinTexturas", False)
             AsignarPropiedad(exportador, "ExportarTexturasColorBaseSinMapasPBR", True)
-            If modelo.GetType() = 2 Then
+            If modelo.GetType() = CInt(swDocumentTypes_e.swDocASSEMBLY) Then
                 AsignarPropiedad(exportador, "ModeloContextoEnsamblajeRaiz", modelo)
             End If
 
@@ -1001,7 +1001,7 @@ Public Class ExportadorAR
     Private Function PrepararPlanosComponentes(contexto As ContextoModeloAR, carpetaTemporal As String) As List(Of ArtefactoAR)
         Dim resultado As New List(Of ArtefactoAR)()
         ' Component drawings are produced only for assemblies, and only when PDF generation is on.
-        If Not _opciones.GenerarPdf OrElse contexto.TipoDocumento <> 2 Then Return resultado
+        If Not _opciones.GenerarPdf OrElse contexto.TipoDocumento <> CInt(swDocumentTypes_e.swDocASSEMBLY) Then Return resultado
 
         ' Components are taken once per path and configuration, in tree order.
         Dim nodos As List(Of NodoArbolAR) = NodosUnicos(contexto.Raiz, Function(n) Not String.IsNullOrWhiteSpace(n.RutaCompleta))
@@ -1041,7 +1041,7 @@ Public Class ExportadorAR
 
     Private Function PrepararSubensamblajes(contexto As ContextoModeloAR, carpetaTemporal As String) As List(Of ArtefactoAR)
         Dim resultado As New List(Of ArtefactoAR)()
-        If Not _opciones.ExportarSubensamblajes OrElse contexto.TipoDocumento <> 2 Then Return resultado
+        If Not _opciones.ExportarSubensamblajes OrElse contexto.TipoDocumento <> CInt(swDocumentTypes_e.swDocASSEMBLY) Then Return resultado
 
         Dim nodos As List(Of NodoArbolAR) = NodosUnicos(contexto.Raiz,
             Function(n) Not String.IsNullOrWhiteSpace(n.RutaCompleta) AndAlso
@@ -2001,9 +2001,9 @@ Public Class ExportadorAR
     End Function
 
     Private Function TipoDesdeExtension(ruta As String) As Integer
-        If ruta.EndsWith(".sldasm", StringComparison.OrdinalIgnoreCase) Then Return 2
-        If ruta.EndsWith(".sldprt", StringComparison.OrdinalIgnoreCase) Then Return 1
-        Return 0
+        If ruta.EndsWith(".sldasm", StringComparison.OrdinalIgnoreCase) Then Return CInt(swDocumentTypes_e.swDocASSEMBLY)
+        If ruta.EndsWith(".sldprt", StringComparison.OrdinalIgnoreCase) Then Return CInt(swDocumentTypes_e.swDocPART)
+        Return CInt(swDocumentTypes_e.swDocNONE)
     End Function
 
     Private Function ConstruirCarpetaPublica(basePublica As String,
