@@ -326,7 +326,7 @@ Public Class ExportadorAR
     End Sub
 
     Private Function CapturarContextoModelo() As ContextoModeloAR
-        Dim revision = Convert.ToString(Me._swApp.RevisionNumber())
+        Dim revision = Me._swApp.RevisionNumber()
         Dim versionPrincipal As Integer
         If Not Integer.TryParse(revision.Split("."c)(0), versionPrincipal) OrElse versionPrincipal < 30 Then
             Fallar("La exportación AR requiere SOLIDWORKS 2022 o posterior.")
@@ -339,7 +339,7 @@ Public Class ExportadorAR
             Fallar("El documento activo debe ser una pieza o un ensamblaje.")
         End If
 
-        Dim rutaModelo = Convert.ToString(Me._modelo.GetPathName())
+        Dim rutaModelo = Me._modelo.GetPathName()
         If String.IsNullOrWhiteSpace(rutaModelo) Then
             Fallar("Guarda el modelo en disco antes de exportarlo.")
         End If
@@ -353,8 +353,8 @@ Public Class ExportadorAR
         contexto.RutaModelo = rutaModelo
         contexto.NombreArchivo = Path.GetFileName(rutaModelo)
         contexto.NombreModelo = Path.GetFileNameWithoutExtension(rutaModelo)
-        contexto.TituloDocumento = Convert.ToString(Me._modelo.GetTitle())
-        contexto.Configuracion = Convert.ToString(configuracion.Name)
+        contexto.TituloDocumento = Me._modelo.GetTitle()
+        contexto.Configuracion = configuracion.Name
         contexto.TipoDocumento = tipoDocumento
         contexto.RutaPlanoPrincipal = ObtenerRutaPlano(Me._modelo, contexto.Configuracion)
         contexto.NombrePlano = If(String.IsNullOrWhiteSpace(contexto.RutaPlanoPrincipal),
@@ -414,8 +414,8 @@ Public Class ExportadorAR
 
         ' A part produces a single node without children.
         Dim nodo As New NodoArbolAR()
-        nodo.Nombre = Path.GetFileNameWithoutExtension(Convert.ToString(modelo.GetPathName()))
-        nodo.RutaCompleta = Convert.ToString(modelo.GetPathName())
+        nodo.Nombre = Path.GetFileNameWithoutExtension(modelo.GetPathName())
+        nodo.RutaCompleta = modelo.GetPathName()
         nodo.Archivo = Path.GetFileName(nodo.RutaCompleta)
         nodo.Configuracion = Convert.ToString(modelo.GetActiveConfiguration().Name)
         nodo.Cantidad = 1
@@ -428,12 +428,12 @@ Public Class ExportadorAR
     Private Function EsContextoPrincipalVigente(contexto As ContextoModeloAR) As Boolean
         If contexto Is Nothing Then Return False
         Try
-            If Not String.Equals(Convert.ToString(Me._modelo.GetPathName()), contexto.RutaModelo, StringComparison.OrdinalIgnoreCase) Then
+            If Not String.Equals(Me._modelo.GetPathName(), contexto.RutaModelo, StringComparison.OrdinalIgnoreCase) Then
                 Return False
             End If
             Dim configuracion As Configuration = CType(Me._modelo.GetActiveConfiguration(), Configuration)
             Return configuracion IsNot Nothing AndAlso
-                   String.Equals(Convert.ToString(configuracion.Name), contexto.Configuracion, StringComparison.OrdinalIgnoreCase)
+                   String.Equals(configuracion.Name, contexto.Configuracion, StringComparison.OrdinalIgnoreCase)
         Catch
             Return False
         End Try
@@ -441,10 +441,10 @@ Public Class ExportadorAR
 
     Private Function CapturarNodoComponente(comp As Component2, cantidad As Integer, nivel As Integer) As NodoArbolAR
         Dim nodo As New NodoArbolAR()
-        nodo.Nombre = Convert.ToString(comp.Name2)
-        nodo.RutaCompleta = Convert.ToString(comp.GetPathName())
+        nodo.Nombre = comp.Name2
+        nodo.RutaCompleta = comp.GetPathName()
         nodo.Archivo = If(String.IsNullOrWhiteSpace(nodo.RutaCompleta), String.Empty, Path.GetFileName(nodo.RutaCompleta))
-        nodo.Configuracion = Convert.ToString(comp.ReferencedConfiguration)
+        nodo.Configuracion = comp.ReferencedConfiguration
         nodo.Cantidad = cantidad
 
         Dim doc As ModelDoc2 = Nothing
@@ -508,7 +508,7 @@ Public Class ExportadorAR
     End Function
 
     Private Function ClaveComponente(comp As Component2) As String
-        Return Convert.ToString(comp.GetPathName()) & "|" & Convert.ToString(comp.ReferencedConfiguration)
+        Return comp.GetPathName() & "|" & comp.ReferencedConfiguration
     End Function
 
     '===============================================================
@@ -610,7 +610,7 @@ Public Class ExportadorAR
 
             Try
                 Dim activo As ModelDoc2 = TryCast(Me._swApp.ActiveDoc, ModelDoc2)
-                If activo IsNot Nothing Then documentoActivo = Convert.ToString(activo.GetTitle())
+                If activo IsNot Nothing Then documentoActivo = activo.GetTitle()
             Catch
             End Try
 
@@ -825,7 +825,7 @@ Public Class ExportadorAR
 
     Private Function VersionSoportaGlbNativo() As Boolean
         Try
-            Dim revision = Convert.ToString(Me._swApp.RevisionNumber())
+            Dim revision = Me._swApp.RevisionNumber()
             Dim versionPrincipal As Integer
             Return Integer.TryParse(revision.Split("."c)(0), versionPrincipal) AndAlso versionPrincipal >= 32
         Catch
@@ -1123,7 +1123,7 @@ Public Class ExportadorAR
             Catch
                 visibleCapturado = False
             End Try
-            documentoActivo = Convert.ToString(documento.GetTitle())
+            documentoActivo = documento.GetTitle()
             Try
                 configuracionAntes = Convert.ToString(documento.GetActiveConfiguration().Name)
             Catch
@@ -1248,7 +1248,7 @@ Public Class ExportadorAR
             Catch
                 visibleCapturado = False
             End Try
-            documentoActivo = Convert.ToString(documento.GetTitle())
+            documentoActivo = documento.GetTitle()
             ' The PDF is only saved once the drawing is confirmed as the active document, compared
             ' by session key.
             If Not ActivarDocumentoVerificado(documento, documentoActivo) Then
@@ -1262,10 +1262,10 @@ Public Class ExportadorAR
             End If
             Dim errores As Integer = 0
             Dim advertencias As Integer = 0
-            Return CBool(documento.Extension.SaveAs(rutaPdfTemporal,
-                                                    CInt(swSaveAsVersion_e.swSaveAsCurrentVersion),
-                                                    CInt(swSaveAsOptions_e.swSaveAsOptions_Silent),
-                                                    datosExportacion, errores, advertencias)) AndAlso
+            Return documento.Extension.SaveAs(rutaPdfTemporal,
+                                              CInt(swSaveAsVersion_e.swSaveAsCurrentVersion),
+                                              CInt(swSaveAsOptions_e.swSaveAsOptions_Silent),
+                                              datosExportacion, errores, advertencias) AndAlso
                    EsPdfValido(rutaPdfTemporal)
         Catch
             Return False
@@ -1961,7 +1961,7 @@ Public Class ExportadorAR
                 config = CType(modelo.GetConfigurationByName(configuracion), Configuration)
             End If
             If config Is Nothing Then config = CType(modelo.GetActiveConfiguration(), Configuration)
-            If config Is Nothing Then Return RutaPlanoPorNombre(Convert.ToString(modelo.GetPathName()))
+            If config Is Nothing Then Return RutaPlanoPorNombre(modelo.GetPathName())
 
             Dim numeroPlano As String = Me.NumeroPlano(modelo, config, 0)
             If String.IsNullOrWhiteSpace(numeroPlano) Then
@@ -1969,7 +1969,7 @@ Public Class ExportadorAR
             End If
             Return Path.Combine(Path.GetDirectoryName(modelo.GetPathName()), numeroPlano & ".slddrw")
         Catch
-            Return RutaPlanoPorNombre(Convert.ToString(modelo.GetPathName()))
+            Return RutaPlanoPorNombre(modelo.GetPathName())
         End Try
     End Function
 
@@ -1979,16 +1979,16 @@ Public Class ExportadorAR
         If configuracion Is Nothing OrElse profundidad > 10 Then Return String.Empty
         Select Case configuracion.BOMPartNoSource
             Case 2
-                Return Convert.ToString(configuracion.Name)
+                Return configuracion.Name
             Case 8
-                Return Convert.ToString(configuracion.AlternateName)
+                Return configuracion.AlternateName
             Case 1
-                Return Path.GetFileNameWithoutExtension(Convert.ToString(modelo.GetPathName()))
+                Return Path.GetFileNameWithoutExtension(modelo.GetPathName())
             Case 4
                 Return NumeroPlano(modelo, configuracion.GetParent(), profundidad + 1)
             Case 3
         End Select
-        Return Path.GetFileNameWithoutExtension(Convert.ToString(modelo.GetPathName()))
+        Return Path.GetFileNameWithoutExtension(modelo.GetPathName())
     End Function
 
     Private Function RutaPlanoPorNombre(rutaModelo As String) As String
@@ -2205,7 +2205,7 @@ Public Class ExportadorAR
         Dim objetivo As New HashSet(Of String)(claves, StringComparer.OrdinalIgnoreCase)
         Dim documentoActivo As String = String.Empty
         Try
-            documentoActivo = Convert.ToString(Me._modelo.GetTitle())
+            documentoActivo = Me._modelo.GetTitle()
         Catch
         End Try
         ActivarDocumento(documentoActivo)
@@ -2220,11 +2220,11 @@ Public Class ExportadorAR
                 Dim ruta As String = String.Empty
                 Dim titulo As String = String.Empty
                 Try
-                    ruta = Convert.ToString(documento.GetPathName())
+                    ruta = documento.GetPathName()
                 Catch
                 End Try
                 Try
-                    titulo = Convert.ToString(documento.GetTitle())
+                    titulo = documento.GetTitle()
                 Catch
                 End Try
                 CerrarDocumentoSeguro(documento, ruta, titulo)
@@ -2293,7 +2293,7 @@ Public Class ExportadorAR
         If documento Is Nothing Then Return String.Empty
         Dim ruta As String = String.Empty
         Try
-            ruta = Convert.ToString(documento.GetPathName()).Trim()
+            ruta = documento.GetPathName().Trim()
         Catch
         End Try
         If Not String.IsNullOrWhiteSpace(ruta) Then
@@ -2309,7 +2309,7 @@ Public Class ExportadorAR
 
         Dim titulo As String = String.Empty
         Try
-            titulo = Convert.ToString(documento.GetTitle()).Trim()
+            titulo = documento.GetTitle().Trim()
         Catch
         End Try
         If String.IsNullOrWhiteSpace(titulo) Then Return String.Empty
@@ -2327,7 +2327,7 @@ Public Class ExportadorAR
         Dim titulo As String = If(tituloConocido, String.Empty).Trim()
         If String.IsNullOrWhiteSpace(titulo) Then
             Try
-                titulo = Convert.ToString(documento.GetTitle()).Trim()
+                titulo = documento.GetTitle().Trim()
             Catch
             End Try
         End If

@@ -362,11 +362,11 @@ Partial Public Class F_ExportAR
 
         Try
             ' An unsaved document has an empty path, so its title is shown instead.
-            Dim ruta = Convert.ToString(_modeloActivo.GetPathName())
+            Dim ruta = _modeloActivo.GetPathName()
             If Not String.IsNullOrWhiteSpace(ruta) Then
                 _nombreModeloActivo = IO.Path.GetFileName(ruta)
             Else
-                _nombreModeloActivo = Convert.ToString(_modeloActivo.GetTitle())
+                _nombreModeloActivo = _modeloActivo.GetTitle()
             End If
         Catch
             _nombreModeloActivo = Localize("Documento sin nombre", "Untitled document", "Unbenanntes Dokument", "Document sans nom", "Documento senza nome", "Documento sem nome")
@@ -376,7 +376,7 @@ Partial Public Class F_ExportAR
             Dim configuracion As Configuration = DirectCast(_modeloActivo.GetActiveConfiguration(), Configuration)
             ' When the model has no active configuration, the name stays empty and the label shows
             ' "—".
-            If configuracion IsNot Nothing Then _configuracionActiva = Convert.ToString(configuracion.Name)
+            If configuracion IsNot Nothing Then _configuracionActiva = configuracion.Name
         Catch
             _configuracionActiva = String.Empty
         End Try
